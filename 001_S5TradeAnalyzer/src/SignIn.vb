@@ -191,7 +191,7 @@ Public Class SignIn
 
         ' go up to the valdevel directory.
         WorkFolder = My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData
-        SearchString = WorkFolder.Split("\"c)
+        SearchString = WorkFolder.Split("\"c, "/"c)
         ' now look for lower directories to search for parms1.txt file.
         ' Search strings are the directorypath to the directories.
         If SearchString.Length > 1 Then

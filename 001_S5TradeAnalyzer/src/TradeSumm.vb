@@ -113,7 +113,7 @@ Public Class TradeSumm
             MN.SavedMkts.SaveOffMkts()
         End If
 
-        SummGrid = New LAGrid.LAGrid(Me.GroupBox1, LAGrid.LAGrid.GridType.StandardGrid, GridRows, C_Cols)
+        SummGrid = New LAGrid.LAGrid(Me.GroupBox1, LAGrid.LAGrid.GridType.Label, GridRows, C_Cols)
         SummGrid.HeaderTexts(C_NUM) = "Trade No."
         SummGrid.HeaderTexts(C_TIME) = "Time"
         SummGrid.HeaderTexts(C_MFE) = "MFE"
@@ -1623,8 +1623,8 @@ Public Class TradeSumm
 
                                 xdate = this_order.Timestamp.AddHours(xhrs)
 
-                                If this_order.Side = Values.Orders.OrderSide.Buy Then ordsidemult = 1
-                                If this_order.Side = Values.Orders.OrderSide.Sell Then ordsidemult = -1
+                                If this_order.Side = Values.Orders.OrderSide.Buy Or this_order.Side = Values.Orders.OrderSide.CoverShort Then ordsidemult = 1
+                                If this_order.Side = Values.Orders.OrderSide.Sell Or this_order.Side = Values.Orders.OrderSide.SellShort Then ordsidemult = -1
 
                                 filltot = 0
                                 fillpx = 0

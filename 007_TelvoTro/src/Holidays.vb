@@ -293,7 +293,7 @@ Public Class Holidays
             Case 2023
                 NextYrDate = #4/7/2023#
             Case 2024
-                NextYrDate = #3/28/2024#
+                NextYrDate = #3/29/2024#
             Case 2025
                 NextYrDate = #4/18/2025#
             Case 2026
@@ -365,7 +365,7 @@ Public Class Holidays
                 Case 2023
                     NextYrDate = #4/7/2023#
                 Case 2024
-                    NextYrDate = #3/28/2024#
+                    NextYrDate = #3/29/2024#
                 Case 2025
                     NextYrDate = #4/18/2025#
                 Case 2026
