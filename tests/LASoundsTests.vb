@@ -48,10 +48,17 @@ Public Class LASoundsTests
 
     <Fact>
     Public Sub StopSoundsPlaysNothing()
+        Dim i As Integer
         S.StopSounds = True
-        S.AudibleAlert("beep.wav", 0)
+        For i = 1 To 3
+            S.AudibleAlert("beep.wav", 0)
+        Next
         Threading.Thread.Sleep(500)
         Assert.Empty(File.ReadAllLines(LogFile))
+        ' The muted alerts hold no place: once StopSounds is off, an alert plays.
+        S.StopSounds = False
+        S.AudibleAlert("beep.wav", 0)
+        Assert.Single(WaitLog(1))
     End Sub
 
     <Fact>

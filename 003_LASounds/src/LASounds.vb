@@ -100,6 +100,9 @@ Public Class LASounds
             End Try
 
             SoundSemaphore = False
+        Else
+            ' A muted alert still gives back its place in the count.
+            UseCount -= 1
         End If
     End Sub
 
