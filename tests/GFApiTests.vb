@@ -1,8 +1,3 @@
-Imports System.Threading
-Imports GF.Api.Contracts
-Imports GF.Api.Orders
-Imports S5TradeAnalyzer
-
 ''' <summary>
 ''' GFAPI as the program uses it, against a small data folder of the GF.Api stand-in that each test
 ''' writes and names in GF_API_DATA. Collection "GFData" keeps these from running beside other
@@ -158,7 +153,8 @@ Public Class GFApiTests
                                 End Sub
         G.SubscribeDOM(ESH7())
         Assert.True(WaitFor(Function() Bids IsNot Nothing))
-        Assert.Equal({102.25, 102.5, 102.75, -999999, -999999}, Asks.Take(5).Select(Function(p) p.Price))
+        Assert.Equal({102.25, 102.5, 102.75, -999999, -999999, -999999, -999999, -999999, -999999, -999999},
+                     Asks.Take(10).Select(Function(p) p.Price))
         Assert.Equal({5, 6, 7, 0, 0}, Asks.Take(5).Select(Function(p) p.NumCons))
         Assert.Equal({102.0, 101.75, -999999, -999999}, Bids.Take(4).Select(Function(p) p.Price))
         Assert.Equal({8, 9, 0, 0}, Bids.Take(4).Select(Function(p) p.NumCons))

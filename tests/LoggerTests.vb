@@ -1,5 +1,3 @@
-Imports System.Text.RegularExpressions
-
 ''' <summary>
 ''' Logger: timestamped lines in a weekly (or monthly) rotating file in the folder it is given.
 ''' </summary>

@@ -1,5 +1,3 @@
-Imports S5TradeAnalyzer
-
 <Collection("GFData")>
 Public Class SignInTests
     Private ReadOnly ParmFile As String = Path.Combine(Microsoft.VisualBasic.FileIO.SpecialDirectories.CurrentUserApplicationData, "parms1.txt")

@@ -1,6 +1,3 @@
-Imports GF.Api.Values.Orders
-Imports S5TradeAnalyzer
-
 ''' <summary>
 ''' Writes a data folder for the GF.Api stand-in and signs a MainForm on with it, as SignIn does;
 ''' Pump runs the UI thread's messages, where MainForm hands GFAPI's events.
@@ -59,13 +56,15 @@ Friend Module S5Session
     ''' Picks the group, base contract and contract as the user does, opens the Trade Summary and
     ''' lets the minute and second bars it asked for arrive.
     ''' </summary>
-    Public Function OpenSumm(ByVal Mn As MainForm) As TradeSumm
+    Public Function OpenSumm(ByVal Mn As MainForm, Optional ByVal Bars As Boolean = True) As TradeSumm
         Mn.CBGroup.SelectedIndex = 0
         Mn.CBBase.SelectedIndex = 0
         Pump(Function() Mn.CBContract.Items.Count > 0)
         Mn.BtnOpen.PerformClick()
         Dim TS As TradeSumm = Application.OpenForms.OfType(Of TradeSumm).First
-        Pump(Function() False, 2)
+        Dim xcomm As Commodity = CType(Mn.Comms.CommodityList(TS.Sym), Commodity)
+        If Bars Then Pump(Function() xcomm.SecHist.BarCount > 0 AndAlso xcomm.MinHist.BarCount > 0)
+        Pump(Function() False, 1)
         TS.NewAnalyzeTrades()
         TS.DispOpen()
         Return TS
@@ -149,7 +148,7 @@ Public Class TradeSummTests
         Dim OutFile As String = Path.Combine(My.Computer.FileSystem.SpecialDirectories.MyDocuments, "Trades-ESZ6-" & Now.ToString("yyyyMMdd") & ".csv")
         WriteData(DayOrders, DayTicks, "ACC1,ESZ6,1,101")
         Dim Mn As MainForm = SignOn()
-        Dim Dismiss As New Timer With {.Interval = 200}
+        Dim Dismiss As New Windows.Forms.Timer With {.Interval = 200}
         ' Closes the "Trades written" message box.
         AddHandler Dismiss.Tick, Sub()
                                      For Each F As Form In Application.OpenForms.Cast(Of Form).ToList
@@ -181,7 +180,7 @@ Public Class TradeSummTests
         WriteData(New String() {}, New String() {})
         Dim Mn As MainForm = SignOn()
         Try
-            Dim TS As TradeSumm = OpenSumm(Mn)
+            Dim TS As TradeSumm = OpenSumm(Mn, False)
             Dim T0 As Date = Today.AddHours(10).AddMinutes(3).AddSeconds(20)
             Dim Fills As TradeSumm.NewFillStruct() = {Fill(T0, OrderSide.Buy, 1, 100), Fill(T0.AddSeconds(5), OrderSide.Buy, 1, 102),
                                                       Fill(T0.AddSeconds(9), OrderSide.Sell, 1, 103), Fill(T0, OrderSide.Sell, 2, 102)}

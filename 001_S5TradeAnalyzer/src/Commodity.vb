@@ -1,4 +1,3 @@
-Imports GF.Api.Contracts
 ''' <summary>
 ''' One contract the user has opened: its broker contract, the position carried in from the
 ''' previous session, the day's trades and its minute and second bar histories.

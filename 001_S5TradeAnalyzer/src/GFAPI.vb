@@ -393,7 +393,7 @@ Public Class GFAPI
                 TempPoints(i).NumCons = e.Contract.DOM.AskSizes(i)
             Next
         End If
-        For i = 0 To 8
+        For i = 0 To 9
             If TempPoints(i).Price = Double.MaxValue Then
                 TempPoints(i).Price = -999999
             End If
@@ -412,9 +412,8 @@ Public Class GFAPI
             Next
         End If
         ' Copies bid levels in order and skips slots marked -999999. j counts the copied levels.
-        ' Only source slots 0 to 8 are examined.
         j = 0
-        For i = 0 To 8
+        For i = 0 To 9
             If TempPoints(i).Price <> -999999 Then
                 xBids(j) = TempPoints(i)
                 j += 1

@@ -1,11 +1,3 @@
-Imports GF.Api.Accounts
-Imports GF.Api.Orders
-Imports GF.Api.Contracts
-Imports GF.Api.Contracts.Base
-Imports GF.Api.Contracts.Groups
-Imports GF.Api.Contracts.Lookup
-Imports GF.Api.Subscriptions.Bars
-Imports GF.Api.Values.Subscriptions
 ''' <summary>
 ''' The main window. SignIn creates it and logs on through its GFXFace; once connected it shows
 ''' itself, and the user picks an account and a contract and opens that contract's Trade Summary.
@@ -116,7 +108,7 @@ Public Class MainForm
         Logger.logger(Message)
     End Sub
 
-    Private Sub GFXFace_OrderConfirm(GFOrd As IOrder) Handles GFXFace.OrderConfirm, GFXFace.OrderUpdate, GFXFace.OrderFilled
+    Private Sub GFXFace_OrderEvent(GFOrd As IOrder) Handles GFXFace.OrderConfirm, GFXFace.OrderUpdate, GFXFace.OrderFilled
         Me.BeginInvoke(New MethodInvoker(AddressOf RefreshOrders))
     End Sub
 

@@ -1,4 +1,3 @@
-Imports System.IO
 ''' <summary>
 ''' Remembers, per contract, where its Trade Summary window was last shown. The list is kept in
 ''' SavedMkts.txt in the user's application-data folder, one market a line:

@@ -1,6 +1,4 @@
 ' Stand-in for the broker's client library GF.Api (see GFApi.vb): the small CSV reader for its data folder.
-Imports System.Globalization
-Imports System.IO
 
 Namespace GF.Api.Utils
     ''' <summary>Reads a data-folder CSV file with a header line; values hold no commas or quotes.</summary>

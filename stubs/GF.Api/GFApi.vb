@@ -5,26 +5,6 @@
 ' GF.Api.dll (users, accounts, contracts, positions, orders, fills, ticks, dom; see the README).
 ' "seconds" in those files count from the moment of logon. Every event is raised inside
 ' Threading.Advance, on the thread that calls it.
-Imports System.Collections.Concurrent
-Imports System.IO
-Imports GF.Api.Accounts
-Imports GF.Api.Connection
-Imports GF.Api.Contracts
-Imports GF.Api.Contracts.Base
-Imports GF.Api.Contracts.Groups
-Imports GF.Api.Contracts.Lookup
-Imports GF.Api.Contracts.Lookup.Request
-Imports GF.Api.Orders
-Imports GF.Api.Orders.Drafts
-Imports GF.Api.Orders.Fills
-Imports GF.Api.Subscriptions
-Imports GF.Api.Subscriptions.Bars
-Imports GF.Api.Subscriptions.Doms
-Imports GF.Api.Subscriptions.Ticks
-Imports GF.Api.Utils
-Imports GF.Api.Values.Orders
-Imports GF.Api.Values.Subscriptions
-Imports GF.Api.Values.Users
 
 Namespace GF.Api
     Public NotInheritable Class GFApi

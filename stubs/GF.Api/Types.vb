@@ -1,9 +1,5 @@
 ' Stand-in for the broker's client library GF.Api (see GFApi.vb): the value types, interfaces and
 ' event arguments that the program uses, each in the namespace the program imports it from.
-Imports GF.Api.Accounts
-Imports GF.Api.Contracts
-Imports GF.Api.Values.Orders
-Imports GF.Api.Values.Subscriptions
 
 Namespace GF.Api.Values.Users
     ''' <summary>Why a logon failed (users.csv status names one of these).</summary>
