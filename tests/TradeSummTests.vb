@@ -222,6 +222,124 @@ Public Class TradeSummTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub SaveWritesTheTradesAndLogsTheNextPass()
+        Dim OutFile As String = Path.Combine(My.Computer.FileSystem.SpecialDirectories.MyDocuments, "ESZ6-" & Now.ToString("yyyy-MM-dd") & ".csv")
+        Dim LogFile As String = Path.Combine(My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData, Now.DayOfWeek.ToString.Substring(0, 3) & "Log.TXT")
+        Dim Logged = Function() File.ReadAllLines(LogFile).Count(Function(L) L.Contains("Logging analysis for market: ESZ6"))
+        WriteData(DayOrders, DayTicks, "ACC1,ESZ6,1,101")
+        Dim Mn As MainForm = SignOn()
+        ' Accepts the save dialog (under Mono a managed form) with its default name, then closes
+        ' the "Trades written" message box.
+        Dim Accept As New Windows.Forms.Timer With {.Interval = 200}
+        AddHandler Accept.Tick, Sub()
+                                    For Each F As Form In Application.OpenForms.Cast(Of Form).ToList
+                                        If F.GetType.Name = "DialogForm" Then F.AcceptButton.PerformClick()
+                                        If F.GetType.Name.Contains("MessageBox") Then F.Close()
+                                    Next
+                                End Sub
+        Try
+            Dim TS As TradeSumm = OpenSumm(Mn)
+            File.Delete(OutFile)
+            TS.TabControl1.SelectedIndex = 1
+            Dim Before As Integer = Logged()
+            Accept.Start()
+            TS.BtnSave.PerformClick()
+            Dim Lines As String() = File.ReadAllLines(OutFile)
+            Assert.Equal({"", "Date: " & Now.ToShortDateString, "Contract: ESZ6 - E-mini S&P 500",
+                          "Trade No.,Time,MFE,MAE,BSO,Max Pos,TIT,TSB,Gain/Loss,Running P/L",
+                          "1,00:00:00,0,0,0,1,00:00:00,00:00:00,-4,-4"}, Lines.Take(5))
+            ' Running P/L -4, 0, -4, 12, 20, 22; the time of day left out.
+            Assert.Equal(10, Lines.Length)
+            Assert.Equal("4,18,8,10,2,00:05:00,00:02:50,16,12", Lines(7).Remove(1, 9))
+            Assert.Equal("6,3,1,2,-1,00:01:40,00:00:00,2,22", Lines(9).Remove(1, 9))
+            ' The next pass logs once; the one after does not.
+            TS.NewAnalyzeTrades()
+            Assert.Equal(Before + 1, Logged())
+            TS.NewAnalyzeTrades()
+            Assert.Equal(Before + 1, Logged())
+        Finally
+            Accept.Dispose()
+            Mn.Close()
+            File.Delete(OutFile)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub StayOnTopAndTheMovedPositionIsSaved()
+        WriteData(DayOrders, DayTicks, "ACC1,ESZ6,1,101")
+        Dim Mn As MainForm = SignOn()
+        Try
+            Dim TS As TradeSumm = OpenSumm(Mn, False)
+            TS.CBStayontop.Checked = True
+            Assert.True(TS.TopMost)
+            TS.CBStayontop.Checked = False
+            Assert.False(TS.TopMost)
+            ' Stored on the next TimerPop and read back from the file.
+            TS.Location = New Point(123, 77)
+            Dim Saved As SavedMktClass.SavedMkt = CType(Mn.SavedMkts.SavedMktList("ESZ6"), SavedMktClass.SavedMkt)
+            Pump(Function() Saved.LocX = 123, 3)
+            Saved = CType(New SavedMktClass().SavedMktList("ESZ6"), SavedMktClass.SavedMkt)
+            Assert.Equal({123, 77}, {Saved.LocX, Saved.Locy})
+            ' Closed and opened again, the summary comes back there.
+            TS.Close()
+            Mn.BtnOpen.PerformClick()
+            TS = Application.OpenForms.OfType(Of TradeSumm).First
+            Assert.Equal(New Point(123, 77), TS.Location)
+        Finally
+            Mn.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DailyRowsScrollAndRefitToTheHeight()
+        WriteData(DayOrders, DayTicks, "ACC1,ESZ6,1,101")
+        Dim Mn As MainForm = SignOn()
+        Try
+            Dim TS As TradeSumm = OpenSumm(Mn, False)
+            Dim Rows = Function() TS.GroupBox1.Controls.Cast(Of Control).Count(Function(C) C.Name Like "LB-###-000")
+            TS.TabControl1.SelectedIndex = 1
+            ' BtnDn keeps its distance K from the bottom; rows are (BtnDn's Y - 58) \ 23: BtnDn at 183
+            ' gives 5 rows for the 6 trades, at 344 12 rows.
+            Dim K As Integer = TS.ClientSize.Height - TS.BtnDn.Top
+            TS.ClientSize = New Size(TS.ClientSize.Width, K + 183)
+            Assert.Equal(5, Rows())
+            TS.BtnDn.PerformClick()
+            TS.BtnDn.PerformClick()
+            Assert.Equal("3", TS.GroupBox1.Controls("LB-000-000").Text)
+            TS.BtnUp.PerformClick()
+            Assert.Equal("2", TS.GroupBox1.Controls("LB-000-000").Text)
+            TS.ClientSize = New Size(TS.ClientSize.Width, K + 344)
+            Assert.Equal(12, Rows())
+        Finally
+            Mn.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TimerPopRefreshesAndClosingTheMainWindowClosesTheSummary()
+        ' A sell of 2 @ 101 five seconds after logon closes the open long: 104 + 202 - 303 = 3
+        ' points, 12 ticks.
+        WriteData(DayOrders.Concat({"17,Sell,2,101,5"}).ToArray, DayTicks, "ACC1,ESZ6,1,101")
+        Dim Mn As MainForm = SignOn()
+        Try
+            Dim TS As TradeSumm = OpenSumm(Mn, False)
+            Dim Trades As List(Of TradeClass.Trade) = Nothing
+            Assert.Equal(6, CType(Mn.Comms.CommodityList("ESZ6"), Commodity).Trades.TradeList.Count)
+            Pump(Function()
+                     Trades = CType(Mn.Comms.CommodityList("ESZ6"), Commodity).Trades.TradeList
+                     Return Trades.Count = 7
+                 End Function)
+            Assert.Equal(7, Trades.Count)
+            Assert.Equal(12, Trades(6).PL)
+            Assert.Equal("", TS.LblPos.Text)
+            Mn.Close()
+            Assert.True(TS.IsDisposed)
+        Finally
+            If Not Mn.IsDisposed Then Mn.Close()
+        End Try
+    End Sub
+
     Private Shared Function Fill(ByVal T As Date, ByVal Side As OrderSide, ByVal Qty As Integer, ByVal Price As Double) As TradeSumm.NewFillStruct
         Return New TradeSumm.NewFillStruct With {.FillTime = T, .Side = Side, .Qty = Qty, .Price = Price}
     End Function

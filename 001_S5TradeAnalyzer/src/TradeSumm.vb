@@ -165,9 +165,7 @@ Public Class TradeSumm
         End If
         ' end market
         If MN.SavedMkts.SavedMktList.Contains(Sym) Then
-            ' Removing the entry means the next Load for this symbol takes the else branch and
-            ' stores the form's default location.
-            MN.SavedMkts.SavedMktList.Remove(Sym)
+            ' The entry stays, so the next Load for this symbol puts the form back where it was.
             MN.SavedMkts.SaveOffMkts()
         End If
     End Sub
