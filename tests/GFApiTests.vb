@@ -101,6 +101,13 @@ Public Class GFApiTests
     End Sub
 
     <Fact>
+    Public Sub GetBaseContractGivesTheGroupsFutureOfThatSymbolOrNothing()
+        LogOn()
+        Assert.Equal("MES", G.GetBaseContract("Equity", "MES").Symbol)
+        Assert.Null(G.GetBaseContract("Equity", "ZB"))
+    End Sub
+
+    <Fact>
     Public Sub LookUpContractsReturnsTheContractsWhoseBaseSymbolContainsIt()
         LogOn()
         Dim Got As List(Of IContract) = Nothing, GotID As GF.Api.Contracts.Lookup.SymbolLookupRequestID
@@ -199,6 +206,9 @@ Public Class GFApiTests
 
     <Fact>
     Public Sub ARemovedDataFolderDisconnectsAndGFAPIReconnectsOnceItIsBack()
+        ' A wrong password first, as SignIn allows, then the right one.
+        G.Connect("demo", "wrong", GFAPI.EnvType.API)
+        Assert.True(WaitFor(Function() Has("Failed Invalid User or Password")))
         LogOn()
         Directory.Move(Folder, Folder & "-away")
         Assert.True(WaitFor(Function() Has("Disconnected Connection lost")))

@@ -144,6 +144,23 @@ Public Class TradeSummTests
     End Sub
 
     <Fact>
+    Public Sub ChangingTheAccountGivesItsFillsAndCarriedInPosition()
+        WriteData(DayOrders, DayTicks, "ACC1,ESZ6,1,101")
+        Dim Mn As MainForm = SignOn()
+        Try
+            Dim TS As TradeSumm = OpenSumm(Mn, False)
+            ' ACC2 carries nothing in and has bought 5 @ 90: no round trip, an open long 5.
+            Mn.CBAccount.SelectedIndex = 1
+            TS.NewAnalyzeTrades()
+            TS.DispOpen()
+            Assert.Empty(CType(Mn.Comms.CommodityList("ESZ6"), Commodity).Trades.TradeList)
+            Assert.Equal({"90.00", "5"}, {TS.LblTheo.Text, TS.LblPos.Text})
+        Finally
+            Mn.Close()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub LogTradesWritesTheAccountsOrdersOfTheContract()
         Dim OutFile As String = Path.Combine(My.Computer.FileSystem.SpecialDirectories.MyDocuments, "Trades-ESZ6-" & Now.ToString("yyyyMMdd") & ".csv")
         WriteData(DayOrders, DayTicks, "ACC1,ESZ6,1,101")

@@ -136,6 +136,8 @@ Public Class GFAPI
     End Enum
 
     Public Sub Connect(User As String, PassWd As String, Environ As EnvType)
+        ' A new logon starts with a fresh token, so a failed earlier logon does not stop its retries.
+        CanTokenSource = New CancellationTokenSource
         ' There is no Case Else. The three EnvType values each pick a host and their own UUID.
         Select Case Environ
             Case EnvType.API
@@ -209,7 +211,7 @@ Public Class GFAPI
     Private Sub GFDisconnected(XClient As IGFClient, e As DisconnectedEventArgs)
         RaiseEvent Disconnected(e.Message, CStr(e.Reason))
         ' Only an Unknown disconnect reason starts auto-reconnect. Once EndReconnect has cancelled
-        ' the token, it is never replaced here, so later disconnects do not retry.
+        ' the token, later disconnects do not retry until the next Connect.
         If e.Reason = DisconnectionReason.Unknown And
             CanTokenSource.IsCancellationRequested = False Then
             CanTokenSource = New CancellationTokenSource
@@ -218,7 +220,8 @@ Public Class GFAPI
     End Sub
 
     ''' <summary>
-    ''' Cancels the token so later login failures and disconnects do not schedule retries.
+    ''' Cancels the token so later login failures and disconnects do not schedule retries until
+    ''' the next Connect.
     ''' </summary>
     Private Sub EndReconnect()
         CanTokenSource.Cancel()
@@ -259,12 +262,11 @@ Public Class GFAPI
             If Not BaseCon.IsFuture Then Continue For
             If BaseCon.ContractGroup.Name = GroupName Then
                 If BaseCon.Symbol = Symbol Then
-                    ' Exit For leaves BaseCon holding the matching contract.
-                    Exit For
+                    Return BaseCon
                 End If
             End If
         Next
-        Return BaseCon
+        Return Nothing
     End Function
 
     Public Function LookUpContracts(XBaseCon As IBaseContract) As SymbolLookupRequestID

@@ -165,8 +165,29 @@ Public Class MainForm
         If CBContract.Items.Count > 0 Then CBContract.SelectedIndex = 0
     End Sub
 
+    ''' <summary>
+    ''' The open Trade Summaries follow the chosen account, its carried-in positions included.
+    ''' </summary>
     Private Sub CBAccount_SelectedIndexChanged(sender As Object, e As EventArgs) Handles CBAccount.SelectedIndexChanged
         GFAccount = CType(CBAccount.SelectedItem, IAccount)
+        For Each xcomm As Commodity In Comms.CommodityList
+            SetPrevPos(xcomm)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Sets the commodity's carried-in position and entry price from the chosen account's
+    ''' positions; 0 when it has none.
+    ''' </summary>
+    Private Sub SetPrevPos(ByVal xcomm As Commodity)
+        xcomm.PrevPos = 0
+        xcomm.PrevEntryPrice = 0
+        For Each XPos As IPosition In GFAccount.Positions
+            If XPos.Contract.Symbol = xcomm.Symbol Then
+                xcomm.PrevPos = XPos.PrevQuantity
+                xcomm.PrevEntryPrice = XPos.PrevPrice
+            End If
+        Next
     End Sub
 
     Private Sub CBGroup_SelectedIndexChanged(sender As Object, e As EventArgs) Handles CBGroup.SelectedIndexChanged
@@ -210,12 +231,7 @@ Public Class MainForm
             xcomm = New Commodity
             xcomm.Symbol = XContract.Symbol
             xcomm.GFContract = XContract
-            For Each XPos As IPosition In GFAccount.Positions
-                If XPos.Contract.Symbol = xcomm.Symbol Then
-                    xcomm.PrevPos = XPos.PrevQuantity
-                    xcomm.PrevEntryPrice = XPos.PrevPrice
-                End If
-            Next
+            SetPrevPos(xcomm)
             xcomm.MinHist = New LAHist.LAHist(xcomm.Symbol, 1, XContract.TickSize)
             xcomm.SecHist = New SecondHistory.SecondHistory(xcomm.Symbol, 1, XContract.TickSize)
             xcomm.Trades = New TradeClass.TradeList
