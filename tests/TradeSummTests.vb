@@ -161,6 +161,27 @@ Public Class TradeSummTests
     End Sub
 
     <Fact>
+    Public Sub ChangingToAnAccountWithNoFillsEmptiesTheDailyGridAndCurrentTab()
+        ' ACC2's order left out: it has no fills and no position in ESZ6.
+        WriteData(DayOrders.Take(15).ToArray, DayTicks, "ACC1,ESZ6,1,101")
+        Dim Mn As MainForm = SignOn()
+        Try
+            Dim TS As TradeSumm = OpenSumm(Mn, False)
+            TS.DispGrid()
+            Assert.Equal("1*", TS.GroupBox1.Controls("LB-000-000").Text)
+            Mn.CBAccount.SelectedIndex = 1
+            TS.NewAnalyzeTrades()
+            TS.DispOpen()
+            TS.DispGrid()
+            Assert.Equal("", TS.GroupBox1.Controls("LB-000-000").Text)
+            Assert.Empty(CType(Mn.Comms.CommodityList("ESZ6"), Commodity).Trades.TradeList)
+            Assert.Equal("", TS.LblPos.Text)
+        Finally
+            Mn.Close()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub LogTradesWritesTheAccountsOrdersOfTheContract()
         Dim OutFile As String = Path.Combine(My.Computer.FileSystem.SpecialDirectories.MyDocuments, "Trades-ESZ6-" & Now.ToString("yyyyMMdd") & ".csv")
         WriteData(DayOrders, DayTicks, "ACC1,ESZ6,1,101")

@@ -37,6 +37,10 @@ Public Class MainForm
     ''' Raised every second; every open Trade Summary refreshes on it.
     ''' </summary>
     Public Event TimerPop()
+    ''' <summary>
+    ''' Raised when the account changes; every open Trade Summary starts afresh on it.
+    ''' </summary>
+    Public Event AccountChanged()
 
     Private LookUpReqID As SymbolLookupRequestID
 
@@ -166,13 +170,16 @@ Public Class MainForm
     End Sub
 
     ''' <summary>
-    ''' The open Trade Summaries follow the chosen account, its carried-in positions included.
+    ''' The open Trade Summaries follow the chosen account, its carried-in positions included, and
+    ''' drop the trades of the account before.
     ''' </summary>
     Private Sub CBAccount_SelectedIndexChanged(sender As Object, e As EventArgs) Handles CBAccount.SelectedIndexChanged
         GFAccount = CType(CBAccount.SelectedItem, IAccount)
         For Each xcomm As Commodity In Comms.CommodityList
             SetPrevPos(xcomm)
+            xcomm.Trades = New TradeClass.TradeList
         Next
+        RaiseEvent AccountChanged()
     End Sub
 
     ''' <summary>

@@ -175,6 +175,13 @@ Public Class TradeSumm
         Me.Close()
     End Sub
     ''' <summary>
+    ''' A new account: the Daily grid and the open trade start afresh for the next refresh.
+    ''' </summary>
+    Private Sub MN_AccountChanged() Handles MN.AccountChanged
+        SummGrid.Clear()
+        OpenTrade = Nothing
+    End Sub
+    ''' <summary>
     ''' Full recompute on every timer tick. Fills are re-read from scratch each time, so no trade
     ''' state survives between ticks except OpenTrade.
     ''' </summary>
