@@ -62,6 +62,15 @@ Public Class LASoundsTests
     End Sub
 
     <Fact>
+    Public Sub TwoQuickAlertsEachPlayTheirOwnFile()
+        S.AudibleAlert("beep.wav", 0)
+        S.AudibleAlert("alerts\chime.wav", 0)
+        Dim Lines() As String = WaitLog(2)
+        Array.Sort(Lines)
+        Assert.Equal({"alerts/chime.wav 0x20001", "sounds/beep.wav 0x20001"}, Lines)
+    End Sub
+
+    <Fact>
     Public Sub SecondAlertWaitsForTheFirstOnesDelay()
         S.AudibleAlert("beep.wav", 1000)
         WaitLog(1)
@@ -82,6 +91,18 @@ Public Class LASoundsTests
         Threading.Thread.Sleep(1000)
         Assert.Equal(3, File.ReadAllLines(LogFile).Length)
         ' Once the three are over, alerts play again.
+        S.AudibleAlert("beep.wav", 0)
+        Assert.Equal(4, WaitLog(4).Length)
+    End Sub
+
+    <Fact>
+    Public Sub AlertsWhosePauseFailsGiveBackTheirPlaces()
+        Dim i As Integer
+        For i = 1 To 3
+            S.AudibleAlert("beep.wav", -5)
+        Next
+        WaitLog(3)
+        Threading.Thread.Sleep(500)
         S.AudibleAlert("beep.wav", 0)
         Assert.Equal(4, WaitLog(4).Length)
     End Sub

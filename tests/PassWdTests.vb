@@ -12,7 +12,7 @@ Public Class PassWdTests
     Public Sub GeneratesTheDailyWeeklyAndMonthlyPasswords()
         Dim D As New Date(2026, 3, 10)
         Assert.Equal("SX7ZWW39", Pw.GenDailyPass(D, "bob"))
-        Assert.Equal("2ZX66838", Pw.GenWeeklyPass(D, "bob"))
+        Assert.Equal("6375AC7C", Pw.GenWeeklyPass(D, "bob"))
         Assert.Equal("KKUMJSS3", Pw.GenMonthlyPass(D, "bob"))
     End Sub
 
@@ -23,6 +23,8 @@ Public Class PassWdTests
         Assert.NotEqual(Pw.GenDailyPass(Tue, "bob"), Pw.GenDailyPass(Tue.AddDays(1), "bob"))
         Assert.Equal(Pw.GenWeeklyPass(Tue, "bob"), Pw.GenWeeklyPass(New Date(2026, 3, 14), "bob"))
         Assert.NotEqual(Pw.GenWeeklyPass(Tue, "bob"), Pw.GenWeeklyPass(New Date(2026, 3, 15), "bob"))
+        ' Weeks 12 and 13 of the year (Sun 15 .. Sat 21 and Sun 22 .. Sat 28 March).
+        Assert.NotEqual(Pw.GenWeeklyPass(New Date(2026, 3, 17), "bob"), Pw.GenWeeklyPass(New Date(2026, 3, 24), "bob"))
         Assert.Equal(Pw.GenMonthlyPass(Tue, "bob"), Pw.GenMonthlyPass(New Date(2026, 3, 31), "bob"))
         Assert.NotEqual(Pw.GenMonthlyPass(Tue, "bob"), Pw.GenMonthlyPass(New Date(2026, 4, 1), "bob"))
     End Sub

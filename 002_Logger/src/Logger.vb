@@ -62,14 +62,14 @@ Public Class Logger
     Private Sub InitMutex()
         Dim CurrentUser As String = System.Environment.UserDomainName + "\" + System.Environment.UserName
         ' Grants access to Everyone so that processes running under other accounts can open and
-        ' wait on the same mutex.
+        ' wait on the same mutex, but denies them rewriting its access rules.
         Dim LogMutexSecurity As New System.Security.AccessControl.MutexSecurity
         Dim LogMutexAccessRule As System.Security.AccessControl.MutexAccessRule = New System.Security.AccessControl.MutexAccessRule _
             ("Everyone", System.Security.AccessControl.MutexRights.Modify _
             Or System.Security.AccessControl.MutexRights.Synchronize, System.Security.AccessControl.AccessControlType.Allow)
         LogMutexSecurity.AddAccessRule(LogMutexAccessRule)
         LogMutexAccessRule = New System.Security.AccessControl.MutexAccessRule("Everyone", System.Security.AccessControl.MutexRights.ChangePermissions, _
-            System.Security.AccessControl.AccessControlType.Allow)
+            System.Security.AccessControl.AccessControlType.Deny)
         LogMutexSecurity.AddAccessRule(LogMutexAccessRule)
         LogMutexAccessRule = New System.Security.AccessControl.MutexAccessRule("Everyone", System.Security.AccessControl.MutexRights.ReadPermissions, _
             System.Security.AccessControl.AccessControlType.Allow)
@@ -97,23 +97,24 @@ Public Class Logger
                 openlog()
                 LogDate = Now
             End If
-            Dim logfile1 As StreamWriter = File.AppendText(logfile)
-            ' WriteLine adds its own line break, so each entry is followed by an empty line.
-            ln = instring & vbCrLf
-            Console.WriteLine(ln)
-            If Not _Millisecs Then
-                timeS = DateTime.Now.ToShortDateString() + "   " + DateTime.Now.ToLongTimeString
-            Else
-                timeS = DateTime.Now.ToShortDateString() + "   " + DateTime.Now.ToString("HH:mm:ss.fff")
-            End If
-            Select Case _delimiter
-                Case Delimiter.NONE
-                    ln = timeS & " -- " & ln
-                Case Delimiter.CSV
-                    ln = timeS & "," & ln
-            End Select
-            logfile1.WriteLine(ln)
-            logfile1.Close()
+            ' Using closes the file even when a write fails.
+            Using logfile1 As StreamWriter = File.AppendText(logfile)
+                ' WriteLine adds its own line break, so each entry is followed by an empty line.
+                ln = instring & vbCrLf
+                Console.WriteLine(ln)
+                If Not _Millisecs Then
+                    timeS = DateTime.Now.ToShortDateString() + "   " + DateTime.Now.ToLongTimeString
+                Else
+                    timeS = DateTime.Now.ToShortDateString() + "   " + DateTime.Now.ToString("HH:mm:ss.fff")
+                End If
+                Select Case _delimiter
+                    Case Delimiter.NONE
+                        ln = timeS & " -- " & ln
+                    Case Delimiter.CSV
+                        ln = timeS & "," & ln
+                End Select
+                logfile1.WriteLine(ln)
+            End Using
         Catch ex As Exception
             res = 2
         End Try

@@ -5,7 +5,7 @@ Public Class LASounds
     Const SND_FILENAME = &H20000 ' name is a file name
     Const SND_RESOURCE = &H40004 ' name is a resource name or atom
 
-    Private SoundSemaphore As Boolean = False
+    Private SoundSemaphore As Integer = 0
     Private SoundFile As String
     Private SoundDelay As Integer
     Private UseCount As Integer
@@ -32,7 +32,7 @@ Public Class LASounds
     End Property
 
     Public Sub New()
-        SoundSemaphore = False
+        SoundSemaphore = 0
         UseCount = 0
         StopIt = False
     End Sub
@@ -61,49 +61,46 @@ Public Class LASounds
         If UseCount < 3 Then
             SoundFile = InSoundFile
             SoundDelay = MSecsDelay
-            UseCount += 1
+            System.Threading.Interlocked.Increment(UseCount)
 
-            SoundThread.Start()
+            ' The values go to the thread with its start, so a quick second alert can't overwrite them first.
+            SoundThread.Start(New Object() {SoundFile, SoundDelay})
         End If
 
     End Sub
 
 
-    Private Sub SoundOnNewThread()
-        ' copy values out of global variables to local variables so
+    Private Sub SoundOnNewThread(ByVal Parms As Object)
+        ' copy the values handed to this thread to local variables so
         ' another use of the class on yet another thread won't
         ' interfere.
         Dim CopySoundFile As String
 
-        CopySoundFile = SoundFile
-        Dim CopySoundDelay As Integer = SoundDelay
+        CopySoundFile = Parms(0)
+        Dim CopySoundDelay As Integer = Parms(1)
 
         If Not StopIt Then
             ' only one sound at a time.  Wait for last to end.
-            While SoundSemaphore ' spin waiting for semaphore
+            ' Takes the semaphore in one step, so two waiting threads can't both take it.
+            While System.Threading.Interlocked.CompareExchange(SoundSemaphore, 1, 0) = 1 ' spin waiting for semaphore
                 System.Windows.Forms.Application.DoEvents()
                 System.Threading.Thread.Sleep(100)
             End While
-
-            SoundSemaphore = True
 
             Try
                 PlaySoundFile(CopySoundFile)
                 ' PlaySound with SND_ASYNC returns at once, so this pause, not the sound itself,
                 ' keeps the flag set and spaces out the next alert.
                 System.Threading.Thread.Sleep(CopySoundDelay)
-                ' The count drops only after the sound and its pause, so the limit covers alerts
-                ' both waiting and playing.
-                UseCount -= 1
             Catch ex As Exception
 
             End Try
 
-            SoundSemaphore = False
-        Else
-            ' A muted alert still gives back its place in the count.
-            UseCount -= 1
+            SoundSemaphore = 0
         End If
+        ' The count drops only after the sound and its pause, so the limit covers alerts
+        ' both waiting and playing. A muted alert or a failed pause still gives back its place.
+        System.Threading.Interlocked.Decrement(UseCount)
     End Sub
 
 End Class

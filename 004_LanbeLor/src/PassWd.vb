@@ -815,10 +815,10 @@ Public Class PassWd
             If WeekOfYear Mod 2 = 0 Then
                 WeekAdditive = CInt(26 + (WeekOfYear / 2))
             Else
-                WeekAdditive = CInt(26 - ((WeekOfYear - 1) / 2))
+                WeekAdditive = CInt(26 - ((WeekOfYear + 1) / 2))
             End If
 
-            DoubleByte = DoubleByte + WeekAdditive + YearModifier + Place
+            DoubleByte = DoubleByte + WeekModifier + WeekAdditive + YearModifier + Place
             DoubleByte = 48 + (DoubleByte Mod 36)
 
             If DoubleByte >= 58 Then

@@ -691,12 +691,8 @@ Public Class Holidays
                 NextYrDate = DateAdd(DateInterval.Day, 1, NextYrDate)
             End If
         End If
-        ' The same Dec 31 2010 exclusion applies to the federal list.
-        If NextYrDate <> #12/31/2010# Then
-            HolArr(0).HolidayDate = NextYrDate
-        Else
-            HolArr(0).HolidayDate = Nothing
-        End If
+        ' Federal offices observed New Year's Day 2011 on Dec 31 2010, so it stays in the federal list.
+        HolArr(0).HolidayDate = NextYrDate
 
         HolArr(0).HolidayName = "New Year's Day"
 
