@@ -206,6 +206,24 @@ Public Class LAHistTests
         Assert.Equal(LAHist.LAHist.SMA_RC_UNABLE, H.CalcEMA(LAHist.LAHist.LA_CLOSE, -4, 3).RC)
         Assert.Equal(LAHist.LAHist.SMA_RC_UNABLE, H.CalcATR(0, 7).RC)
         Assert.Equal(LAHist.LAHist.SMA_RC_UNABLE, H.CalcBBUpper(0, 5, 2).RC)
+        ' Six true ranges need seven bars.
+        Assert.Equal(LAHist.LAHist.SMA_RC_UNABLE, H.CalcATRSMA(0, 6).RC)
+        ' Slow %D over 2 needs the slow %K of bar -1, which has too few bars.
+        Assert.Equal(LAHist.LAHist.SMA_RC_UNABLE, H.CalcStochSlowD(0, 2, 2).RC)
+    End Sub
+
+    ' Removing the forming bar and adding a newer one leaves six bars, the oldest once.
+    <Fact>
+    Public Sub RemoveCurrentBarThenAddBarKeepsTheHistory()
+        Dim Hist As LAHist.LAHist = SixBars()
+        Assert.True(Hist.RemoveCurrentBar())
+        Assert.True(Hist.AddBar(MakeBar(New Date(2026, 3, 10, 9, 7, 0), 13, 14, 12, 13, 100), False))
+        Assert.Equal(6, Hist.BarCount)
+        AssertBar("2026-03-10 09:01 10 11 9 10 100", Hist.GetBar(-5).Bar)
+        AssertBar("2026-03-10 09:02 10 12 10 12 200", Hist.GetBar(-4).Bar)
+        ' A positive bar number, such as the date lookups' miss value 1, is refused.
+        Assert.False(Hist.SetBar(1, Hist.GetBar(0).Bar))
+        Assert.True(Hist.SetBar(-1, Hist.GetBar(0).Bar))
     End Sub
 
     ' RSI runs over the 100 changes ending at the bar: here 98 flat closes, then +3 and -1.
@@ -225,5 +243,66 @@ Public Class LAHistTests
         Dim R As LAHist.LAHist.CalcResult = Hist.CalcRSI(0, 2)
         Assert.Equal(LAHist.LAHist.SMA_RC_GOOD, R.RC)
         Assert.Equal(60.0, R.Value, 6)
+    End Sub
+
+    ' 110 one-minute bars whose closes rise and fall: 100 + ((7 x M) Mod 11) / 4.
+    Private Shared Function WavyBars() As LAHist.LAHist
+        Dim Hist As New LAHist.LAHist("ESH26", 1, 0.25)
+        For M As Integer = 0 To 109
+            Dim C As Double = 100 + ((7 * M) Mod 11) / 4
+            Hist.AddBar(MakeBar(New Date(2026, 3, 10, 9, 0, 0).AddMinutes(M), C, C + 0.5, C - 0.5, C, 1), False)
+        Next
+        Return Hist
+    End Function
+
+    ' A closed bar's cached RSI and Smith DMI are used only for the parameters they were made with.
+    <Fact>
+    Public Sub CachedRSIAndDMISmithFollowTheirParameters()
+        Dim H As LAHist.LAHist = WavyBars()
+        H.CalcRSI(-3, 2)
+        H.CalcDMISmith(-3, 5)
+        Assert.Equal(WavyBars().CalcRSI(-3, 5).Value, H.CalcRSI(-3, 5).Value, 6)
+        Assert.Equal(WavyBars().CalcRSI(-3, 5, 3).Value, H.CalcRSI(-3, 5, 3).Value, 6)
+        Assert.Equal(WavyBars().CalcDMISmith(-3, 20).Value, H.CalcDMISmith(-3, 20).Value, 6)
+    End Sub
+
+    ' RSI and Smith DMI taken while a two-trade bar forms are not kept once its second trade comes.
+    <Fact>
+    Public Sub TradeCountBarDropsIndicatorsTakenWhileItForms()
+        Dim H As New LAHist.LAHist("ESH26", 2, 0.25, False)
+        Dim Fresh As New LAHist.LAHist("ESH26", 2, 0.25, False)
+        Dim T As New Date(2026, 3, 10, 9, 30, 0)
+        For k As Integer = 0 To 209
+            If k = 205 Then
+                H.CalcRSI(0, 2)
+                H.CalcDMISmith(0)
+            End If
+            H.AddTick(T.AddSeconds(k), 100 + ((7 * k) Mod 11) / 4, 1, k + 1)
+            Fresh.AddTick(T.AddSeconds(k), 100 + ((7 * k) Mod 11) / 4, 1, k + 1)
+        Next
+        ' The bar of ticks 204 and 205 is now bar -2.
+        Assert.Equal(Fresh.CalcRSI(-2, 2).Value, H.CalcRSI(-2, 2).Value, 6)
+        Assert.Equal(Fresh.CalcDMISmith(-2).Value, H.CalcDMISmith(-2).Value, 6)
+    End Sub
+
+    ' Bars whose high equals their low give numbers, not NaN.
+    <Fact>
+    Public Sub FlatBarsGiveNumbers()
+        Dim H As LAHist.LAHist = SixBars()
+        For M As Integer = 7 To 9
+            H.AddBar(MakeBar(New Date(2026, 3, 10, 9, M, 0), 14, 14, 14, 14, 100), False)
+        Next
+        ' 09:07 to 09:09 are flat: no money flow, %K at the neutral 50, CCI 0.
+        Assert.Equal(0.0, H.CalcCMF(0, 3).Value, 6)
+        ' Multipliers 0, 0, +1 on volumes 100, 100, 200 (09:06): 200 / 400.
+        Assert.Equal(0.5, H.CalcCMF(-1, 3).Value, 6)
+        Assert.Equal(50.0, H.CalcStochFastK(0, 3).Value, 6)
+        Assert.Equal(0.0, H.CalcCCI(0, 3).Value, 6)
+        ' With no directional move at all every DX is 0, so ADX is 0.
+        Dim Flat As New LAHist.LAHist("ESH26", 1, 0.25)
+        For M As Integer = 1 To 6
+            Flat.AddBar(MakeBar(New Date(2026, 3, 10, 9, M, 0), 14, 14, 14, 14, 100), False)
+        Next
+        Assert.Equal(0.0, Flat.CalcADX(0, 2).Value, 6)
     End Sub
 End Class

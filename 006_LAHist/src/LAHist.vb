@@ -28,6 +28,12 @@ Public Class LAHist
         ''' </summary>
         Dim RSICache As Double
         Dim DMISmithCache As Double
+        ''' <summary>
+        ''' The parameters each cached value was computed with; a cache is read back only for the
+        ''' same parameters.
+        ''' </summary>
+        Dim RSICacheParms As String
+        Dim DMISmithCacheParms As String
     End Structure
 
     Public Structure GetBarResult
@@ -124,8 +130,8 @@ Public Class LAHist
     Private Sym As String
     Private ShortSym As String
     ''' <summary>
-    ''' Number of bars in use. After RemoveCurrentBar it can be smaller than History.Length; GetBar
-    ''' and the Calc functions bound themselves by it.
+    ''' Number of bars in use, the length of History. GetBar and the Calc functions bound
+    ''' themselves by it.
     ''' </summary>
     Private NumBars As Integer
     ''' <summary>
@@ -622,7 +628,7 @@ Public Class LAHist
     ''' </summary>
     Public Function SetBar(ByVal BarNum As Integer, ByVal Bar As Bar) As Boolean
         Dim Result As Boolean = False
-        If (History IsNot Nothing) AndAlso (Math.Abs(BarNum) < BarCount) Then
+        If (History IsNot Nothing) AndAlso BarNum <= 0 AndAlso (Math.Abs(BarNum) < BarCount) Then
             Result = True
             History(0 - BarNum) = Bar
         End If
@@ -1412,8 +1418,11 @@ Public Class LAHist
                 ' ticks extend it to a count of 3, and the fourth tick opens a new bar. Each bar
                 ' therefore holds Period trades.
                 If TradesInCurrBar < Period Then
-                    ' Copies the whole bar, so BarDtTm and Open stay from its first trade.
+                    ' Copies the whole bar, so BarDtTm and Open stay from its first trade. The
+                    ' cached indicators are dropped, since this trade changes the bar.
                     HoldTickBar = Result.Bar
+                    HoldTickBar.RSICache = 0
+                    HoldTickBar.DMISmithCache = 0
                     If TickPrice > Result.Bar.High Then
                         HoldTickBar.High = TickPrice
                     Else
@@ -1458,7 +1467,7 @@ Public Class LAHist
 
     ''' <summary>
     ''' Drops bar 0 and makes the newest closed bar current. Refuses when one bar or none remain.
-    ''' The array keeps its length; GetBar stays within NumBars.
+    ''' The array shrinks with NumBars, so no stale copy of the oldest bar is left behind it.
     ''' </summary>
     Public Function RemoveCurrentBar() As Boolean
         Dim Idx As Integer
@@ -1469,6 +1478,7 @@ Public Class LAHist
                     History(Idx) = History(Idx + 1)
                 Next
                 NumBars = NumBars - 1
+                ReDim Preserve History(NumBars - 1)
             Else
                 ReturnResult = False
             End If
@@ -1611,9 +1621,14 @@ Public Class LAHist
             ' The loop counter is the class field i, not a local.
             For i = 0 - UpThruBar To 0 - UpThruBar + Periods - 1
                 ' Position of the close within the bar's range, from -1 at the low to +1 at the
-                ' high. Example: High 10, Low 8 and Close 9.5 give (1.5 - 0.5) / 2 = 0.5.
-                CashFlowMultiplier = ((History(i).Close - History(i).Low) - _
-                                    (History(i).High - History(i).Close)) / (History(i).High - History(i).Low)
+                ' high. Example: High 10, Low 8 and Close 9.5 give (1.5 - 0.5) / 2 = 0.5. A bar
+                ' whose high equals its low has no position in its range and gives 0.
+                If History(i).High = History(i).Low Then
+                    CashFlowMultiplier = 0
+                Else
+                    CashFlowMultiplier = ((History(i).Close - History(i).Low) - _
+                                        (History(i).High - History(i).Close)) / (History(i).High - History(i).Low)
+                End If
                 MoneyFlowVolume = CashFlowMultiplier * History(i).Volume
                 CashFlowVolume = CashFlowVolume + MoneyFlowVolume
                 Denom = Denom + History(i).Volume
@@ -1984,14 +1999,14 @@ Public Class LAHist
             '
             ' check cache - since cache requires 100 values to calc, no need to check for 100 at end
             '
-            If indexB > 1 AndAlso History(indexB).RSICache <> 0 Then
+            If indexB > 1 AndAlso History(indexB).RSICache <> 0 AndAlso History(indexB).RSICacheParms = Period & "," & Smooth Then
                 '
                 ' cache is ready to be used, return result
                 '
                 RSI.RC = SMA_RC_GOOD
                 ' The cache is read only when indexB is above 1, so the forming bar and the newest
-                ' closed bar are always recomputed. The stored value does not record Period or
-                ' Smooth. A cached result of exactly 0 counts as absent.
+                ' closed bar are always recomputed. Only a value stored with the same Period and
+                ' Smooth is used. A cached result of exactly 0 counts as absent.
                 RSI.Value = History(indexB).RSICache
                 Return RSI
             End If
@@ -2072,6 +2087,7 @@ Public Class LAHist
             ' cache solution
             '
             History(indexB).RSICache = RSI.Value
+            History(indexB).RSICacheParms = Period & "," & Smooth
         End If
 
         Return RSI
@@ -2296,13 +2312,14 @@ Public Class LAHist
         '
         ' check cache - okay to check cache first because the iterations will need the Period
         '
-        If indexB > 1 AndAlso History(indexB).DMISmithCache <> 0 Then
+        If indexB > 1 AndAlso History(indexB).DMISmithCache <> 0 AndAlso _
+                History(indexB).DMISmithCacheParms = Period & "," & PeriodLower & "," & PeriodUpper Then
             '
             ' cache is ready to be used, return result
             '
             CalcDMISmith.RC = SMA_RC_GOOD
-            ' Same cache rule as CalcRSI: read only beyond the two newest bars, and not keyed by
-            ' Period or the bounds.
+            ' Same cache rule as CalcRSI: read only beyond the two newest bars, and only for the
+            ' same Period and bounds.
             CalcDMISmith.Value = History(indexB).DMISmithCache
             Return CalcDMISmith
         End If
@@ -2372,6 +2389,7 @@ Public Class LAHist
         End If
 
         History(indexB).DMISmithCache = CalcDMISmith.Value
+        History(indexB).DMISmithCacheParms = Period & "," & PeriodLower & "," & PeriodUpper
 
         Return CalcDMISmith
     End Function
@@ -2481,8 +2499,13 @@ Public Class LAHist
 
         If IsError = False Then
             StochFK.RC = SMA_RC_GOOD
-            StochFK.Value = 100.0 * ((History(0 - UpThruBar).Close - LowestLow) / _
-                                    (HighestHigh - LowestLow))
+            If HighestHigh = LowestLow Then
+                ' A flat window has no range to place the close in, so it gives the neutral 50.
+                StochFK.Value = 50.0
+            Else
+                StochFK.Value = 100.0 * ((History(0 - UpThruBar).Close - LowestLow) / _
+                                        (HighestHigh - LowestLow))
+            End If
         Else
             StochFK.Value = -1
             StochFK.RC = SMA_RC_UNABLE
@@ -2557,7 +2580,9 @@ Public Class LAHist
         Dim Count As Integer = 0
 
         IsError = False
-        If BarCount - (Period1 + Period2) - 1 <= 0 - UpThruBar Then
+        ' Sized for the oldest inner slow %K, Period2 - 1 bars before UpThruBar, so every inner
+        ' call passes the check of CalcStochSlowK.
+        If BarCount - (Period1 + Period2 + Period2) <= 0 - UpThruBar Then
             IsError = True
         End If
         If IsError = False Then
@@ -2607,7 +2632,8 @@ Public Class LAHist
         If UpThruBar < 0 - (NumBars - 1) Then
             InErr = True
         End If
-        If NumBars < (0 - UpThruBar + Period) Then
+        ' Each true range also needs the close of the bar older than it.
+        If NumBars <= (0 - UpThruBar + Period) Then
             InErr = True
         End If
         If Not InParmErr And Not InErr Then
@@ -2681,7 +2707,8 @@ Public Class LAHist
         If UpThruBar < 0 - (NumBars - 1) Then
             InErr = True
         End If
-        If NumBars < (0 - UpThruBar + Period) Then
+        ' Each true range also needs the close of the bar older than it.
+        If NumBars <= (0 - UpThruBar + Period) Then
             InErr = True
         End If
         If Not InParmErr And Not InErr Then
@@ -2847,12 +2874,13 @@ Public Class LAHist
                     PlusDM = PlusDM + DIPlusValue
                     PrevPlusDI = PlusDM / Period
                 End If
+                ' DX is 0 while both DI are 0 (no directional move yet), not 0 / 0.
                 If Count >= Period And Count < Period * 2 Then
-                    AccumDX = AccumDX + (100 * (Math.Abs(PrevPlusDI - PrevMinusDI) / (PrevPlusDI + PrevMinusDI)))
+                    AccumDX = AccumDX + If(PrevPlusDI + PrevMinusDI = 0, 0, 100 * (Math.Abs(PrevPlusDI - PrevMinusDI) / (PrevPlusDI + PrevMinusDI)))
                     PrevADX = -1
                 End If
                 If Count = (Period * 2) Then
-                    AccumDX = AccumDX + (100 * (Math.Abs(PrevPlusDI - PrevMinusDI) / (PrevPlusDI + PrevMinusDI)))
+                    AccumDX = AccumDX + If(PrevPlusDI + PrevMinusDI = 0, 0, 100 * (Math.Abs(PrevPlusDI - PrevMinusDI) / (PrevPlusDI + PrevMinusDI)))
                     PrevADX = AccumDX / Period
                 End If
                 If Count > Period Then
@@ -2860,7 +2888,7 @@ Public Class LAHist
                     PrevMinusDI = ((2 / (1 + Period)) * (DIMinusValue - PrevMinusDI)) + PrevMinusDI
                 End If
                 If Count > (Period * 2) Then
-                    PrevADX = ((2 / (1 + Period)) * ((100 * (Math.Abs(PrevPlusDI - PrevMinusDI) / (PrevPlusDI + PrevMinusDI))) - PrevADX)) + PrevADX
+                    PrevADX = ((2 / (1 + Period)) * (If(PrevPlusDI + PrevMinusDI = 0, 0, 100 * (Math.Abs(PrevPlusDI - PrevMinusDI) / (PrevPlusDI + PrevMinusDI))) - PrevADX)) + PrevADX
                 End If
                 Count = Count + 1
             Next BarIdx
@@ -3692,8 +3720,13 @@ Public Class LAHist
                         History(0 - UpThruBar).Low + _
                         History(0 - UpThruBar).Close) / 3
             CCI.RC = SMA_RC_GOOD
-            CCI.Value = (CurrentTypicalPrice - TypicalPriceAverage) / _
-                (0.015 * AverageMeanDeviation)
+            If AverageMeanDeviation = 0 Then
+                ' A flat window: every typical price sits on the average, so 0.
+                CCI.Value = 0
+            Else
+                CCI.Value = (CurrentTypicalPrice - TypicalPriceAverage) / _
+                    (0.015 * AverageMeanDeviation)
+            End If
         Else
             CCI.Value = -1
             If IsError Then
@@ -3814,7 +3847,7 @@ Public Class LAHist
 
         Dim valReturn As CalcMACDResult
 
-        If Me.BarCount > -(UpThruBar + 150) Then     ' We will need to reconsider the +150 if I default things future
+        If Me.BarCount > 150 - UpThruBar Then     ' We will need to reconsider the +150 if I default things future
 
             '
             ' first, we will need to calculate our MACD series before we can compute the
