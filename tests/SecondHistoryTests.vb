@@ -148,5 +148,79 @@ Public Class SecondHistoryTests
         Assert.Equal(SecondHistory.SecondHistory.SMA_RC_UNABLE, H.CalcATR(0, 7).RC)
         ' RSI 2 needs 2 x 2 + 1 bars older than its bar, so bar -1 has too few.
         Assert.Equal(SecondHistory.SecondHistory.SMA_RC_UNABLE, H.CalcRSI(-1, 2).RC)
+        ' True ranges read the bar before each, so 6 ranges need 7 bars.
+        Assert.Equal(SecondHistory.SecondHistory.SMA_RC_UNABLE, H.CalcATRSMA(0, 6).RC)
+        Assert.Equal(SecondHistory.SecondHistory.SMA_RC_UNABLE, H.CalcATR(0, 6).RC)
+        ' SAR reads two bars older than each step; bar -4 has only one, and by bar -3 no trend
+        ' has started yet.
+        Assert.Equal(SecondHistory.SecondHistory.SMA_RC_UNABLE, H.CalcSAR(-4, 0.02, 0.2).RC)
+        Assert.Equal(SecondHistory.SecondHistory.SMA_RC_INCOMPLT, H.CalcSAR(-3, 0.02, 0.2).RC)
+        ' SlowD 2, 2 at bar 0 averages SlowK at -1, which has too few bars.
+        Assert.Equal(SecondHistory.SecondHistory.SMA_RC_UNABLE, H.CalcStochSlowD(0, 2, 2).RC)
+    End Sub
+
+    ' A bar with High = Low adds no money flow: bars 09:07 (no range, 100), 09:06 (+200) and
+    ' 09:05 (-100) give 100 / 400.
+    <Fact>
+    Public Sub CMFTakesNoMoneyFlowFromABarWithNoRange()
+        Dim H As SecondHistory.SecondHistory = SixBars()
+        H.AddBar(MakeBar(New Date(2026, 3, 10, 9, 7, 0), 14, 14, 14, 14, 100), False)
+        Dim R As SecondHistory.SecondHistory.CalcResult = H.CalcCMF(0, 3)
+        Assert.Equal(SecondHistory.SecondHistory.SMA_RC_GOOD, R.RC)
+        Assert.Equal(0.25, R.Value, 5)
+    End Sub
+
+    ' Daily bars (Per 1440) are stamped at the day's midnight and take all of that day's ticks.
+    ' A minute bar for a bar built from ticks keeps its Open and gives its Close.
+    <Fact>
+    Public Sub TicksFillTheirDailyBarAndMinutesCloseATickBar()
+        Dim Days As New SecondHistory.SecondHistory("ESH26", 1440, 0.25)
+        Dim T As New Date(2026, 3, 10, 9, 30, 0)
+        Days.AddTick(T, 100, 1, 1)
+        Days.AddTick(T.AddHours(1), 102, 2, 3)
+        Days.AddTick(T.AddHours(5), 99, 1, 4)
+        Days.AddTick(T.AddDays(1), 101, 1, 5)
+        Assert.Equal(2, Days.BarCount)
+        AssertBar("2026-03-10 00:00:00 100 102 99 99 4", Days.GetBar(-1).Bar)
+        AssertBar("2026-03-11 00:00:00 101 101 101 101 1", Days.GetBar(0).Bar)
+
+        Dim Five As New SecondHistory.SecondHistory("ESH26", 5, 0.25)
+        Five.AddTick(T.AddSeconds(70), 100, 1, 1)
+        Five.AddTick(T.AddSeconds(140), 101, 2, 3)
+        Five.Add1MinBar(MakeBar(T.AddMinutes(4), 102, 103, 99, 102.5, 10))
+        AssertBar("2026-03-10 09:35:00 100 103 99 102.5 13", Five.GetBar(0).Bar)
+    End Sub
+
+    ' RemoveCurrentBar leaves no copy of the oldest bar to be counted after the next AddBar.
+    <Fact>
+    Public Sub RemoveCurrentBarLeavesNoStaleBar()
+        Dim H As SecondHistory.SecondHistory = SixBars()
+        Assert.True(H.RemoveCurrentBar())
+        H.AddBar(MakeBar(New Date(2026, 3, 10, 9, 7, 0), 14, 15, 13, 15, 100), False)
+        Assert.Equal(6, H.BarCount)
+        AssertBar("2026-03-10 09:01:00 10 11 9 10 100", H.GetBar(-5).Bar)
+        Assert.False(H.GetBar(-6).ValidBar)
+    End Sub
+
+    ' A NewTick handler that throws must not leave the machine-wide CurrBarMutex held: a tick
+    ' on another thread still goes through.
+    <Fact>
+    Public Sub AThrowingHandlerLeavesTheMutexFree()
+        Dim Hist As New SecondHistory.SecondHistory("ESH26", 1, 0.25)
+        Dim T As New Date(2026, 3, 10, 9, 30, 0)
+        Hist.AddTick(T, 100, 1, 1)
+        AddHandler Hist.NewTick, Sub(B As SecondHistory.SecondHistory.Bar) Throw New InvalidOperationException("handler")
+        Assert.Throws(Of InvalidOperationException)(Sub() Hist.AddTick(T.AddSeconds(1), 101, 1, 2))
+        Dim Other As New SecondHistory.SecondHistory("NQH26", 1, 0.25)
+        Dim Worker As New Thread(Sub() Other.AddTick(T, 100, 1, 1))
+        Worker.Start()
+        Dim Done As Boolean = Worker.Join(5000)
+        If Not Done Then
+            ' Free the mutex this thread still holds so the worker and later tests go on.
+            Mutex.OpenExisting("CurrBarMutex").ReleaseMutex()
+            Worker.Join()
+        End If
+        Assert.True(Done)
+        Assert.Equal(1, Other.BarCount)
     End Sub
 End Class

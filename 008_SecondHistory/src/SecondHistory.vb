@@ -113,9 +113,9 @@ Public Class SecondHistory
     Private Sym As String
     Private ShortSym As String
     ''' <summary>
-    ''' NumBars can be smaller than History.Length after RemoveCurrentBar. GetBar(RelBar),
-    ''' SetBar and the indicators go by NumBars, while the date searches and AddBar go by
-    ''' UBound(History).
+    ''' NumBars equals History.Length, as RemoveCurrentBar shrinks the array too.
+    ''' GetBar(RelBar), SetBar and the indicators go by NumBars, while the date searches and
+    ''' AddBar go by UBound(History).
     ''' </summary>
     Private NumBars As Int32
     ''' <summary>
@@ -707,106 +707,109 @@ Public Class SecondHistory
 
         ' CurrBarMutex is a named system mutex, so every instance of this class, for every
         ' symbol, and any other process in the same session using that name, waits on this one
-        ' lock. Any path that leaves between WaitOne and ReleaseMutex must release first, or
-        ' all instances block.
+        ' lock. Finally releases it on every path, an exception from an event handler too, or
+        ' all instances would block.
         CurrBarmutex.WaitOne()
+        Try
 
-        ' Rounds the minute bar to the nearest whole minute. 09:31:29 becomes 09:31:00 and
-        ' 09:31:30 becomes 09:32:00.
-        If In1MinBar.BarDtTm.Second > 0 Then
-            If In1MinBar.BarDtTm.Second < 30 Then
-                In1MinBar.BarDtTm = New DateTime(In1MinBar.BarDtTm.Year, In1MinBar.BarDtTm.Month, In1MinBar.BarDtTm.Day, In1MinBar.BarDtTm.Hour, In1MinBar.BarDtTm.Minute, 0)
-            Else
-                In1MinBar.BarDtTm = New DateTime(In1MinBar.BarDtTm.Year, In1MinBar.BarDtTm.Month, In1MinBar.BarDtTm.Day, In1MinBar.BarDtTm.Hour, In1MinBar.BarDtTm.Minute, 0)
-                In1MinBar.BarDtTm = In1MinBar.BarDtTm.AddMinutes(1)
+            ' Rounds the minute bar to the nearest whole minute. 09:31:29 becomes 09:31:00 and
+            ' 09:31:30 becomes 09:32:00.
+            If In1MinBar.BarDtTm.Second > 0 Then
+                If In1MinBar.BarDtTm.Second < 30 Then
+                    In1MinBar.BarDtTm = New DateTime(In1MinBar.BarDtTm.Year, In1MinBar.BarDtTm.Month, In1MinBar.BarDtTm.Day, In1MinBar.BarDtTm.Hour, In1MinBar.BarDtTm.Minute, 0)
+                Else
+                    In1MinBar.BarDtTm = New DateTime(In1MinBar.BarDtTm.Year, In1MinBar.BarDtTm.Month, In1MinBar.BarDtTm.Day, In1MinBar.BarDtTm.Hour, In1MinBar.BarDtTm.Minute, 0)
+                    In1MinBar.BarDtTm = In1MinBar.BarDtTm.AddMinutes(1)
+                End If
             End If
-        End If
 
-        ' find the time of day this one-min bar is for
-        TOM = In1MinBar.BarDtTm.TimeOfDay.TotalMinutes
+            ' find the time of day this one-min bar is for
+            TOM = In1MinBar.BarDtTm.TimeOfDay.TotalMinutes
 
-        ' given the time of the 1-min bar and the size of the bars to be generated, find the bar # within the day that we should be working on
-        BarNo = Int(TOM / Per)
-        If TOM / Per > Int(TOM / Per) Then BarNo += 1
+            ' given the time of the 1-min bar and the size of the bars to be generated, find the bar # within the day that we should be working on
+            BarNo = Int(TOM / Per)
+            If TOM / Per > Int(TOM / Per) Then BarNo += 1
 
-        ' find the date of the 1-min bar
-        BarStartDtTm = New DateTime(In1MinBar.BarDtTm.Year, In1MinBar.BarDtTm.Month, In1MinBar.BarDtTm.Day, 0, 0, 0)
+            ' find the date of the 1-min bar
+            BarStartDtTm = New DateTime(In1MinBar.BarDtTm.Year, In1MinBar.BarDtTm.Month, In1MinBar.BarDtTm.Day, 0, 0, 0)
 
-        ' add minutes to account for where the current bar starts
-        BarStartDtTm = BarStartDtTm.AddMinutes(BarNo * Per)
+            ' add minutes to account for where the current bar starts
+            BarStartDtTm = BarStartDtTm.AddMinutes(BarNo * Per)
 
-        ' get the current big bar and its time
-        GBR = GetBar(BarStartDtTm)
+            ' get the current big bar and its time
+            GBR = GetBar(BarStartDtTm)
 
-        If GBR.ValidBar Then
-            SBar = GBR.Bar
+            If GBR.ValidBar Then
+                SBar = GBR.Bar
 
-            ' adjust the minute bar for this current 1 min bar
-            If In1MinBar.High > SBar.High Then SBar.High = In1MinBar.High
-            If In1MinBar.Low < SBar.Low Then SBar.Low = In1MinBar.Low
-            SBar.Volume += In1MinBar.Volume
-
-            ' Open and Close are reordered by minute time only for the bar this method created
-            ' last. For any other existing bar, the branch below takes this minute's Open and
-            ' leaves Close unchanged.
-            If CurrBigBarDtTm = BarStartDtTm Then
-                If In1MinBar.BarDtTm < CurrBigBarEarliestOpen Then
-                    SBar.Open = In1MinBar.Open
-                    CurrBigBarEarliestOpen = In1MinBar.BarDtTm
-                End If
-                If In1MinBar.BarDtTm > CurrBigBarLatestClose Then
-                    SBar.Close = In1MinBar.Close
-                    If In1MinBar.TotVol > 0 Then
-                        SBar.TotVol = In1MinBar.TotVol
-                    End If
-                    CurrBigBarLatestClose = In1MinBar.BarDtTm
-                End If
-                ' This applies only when the first tick came 1 to 59 seconds before this
-                ' minute's stamp. With the first tick at 09:31:20 and the minute at 09:32:00,
-                ' BarClock is 40, so 20/60 of the minute's volume (100 of 300) is added on top
-                ' of the full amount already added. The Double result is converted to Long.
-                If earliestTickTime < In1MinBar.BarDtTm Then
-                    BarClock = (DateDiff(DateInterval.Second, earliestTickTime, In1MinBar.BarDtTm))
-                    If BarClock > 0 And BarClock < 60 Then
-                        SBar.Volume = SBar.Volume + ((60 - BarClock) / 60 * In1MinBar.Volume)
-                    End If
-                End If
-                SetBar(GBR.RelBar, SBar)
-            Else
-                SBar.Open = In1MinBar.Open
+                ' adjust the minute bar for this current 1 min bar
                 If In1MinBar.High > SBar.High Then SBar.High = In1MinBar.High
                 If In1MinBar.Low < SBar.Low Then SBar.Low = In1MinBar.Low
-                If earliestTickTime < In1MinBar.BarDtTm Then
-                    BarClock = (DateDiff(DateInterval.Second, earliestTickTime, In1MinBar.BarDtTm))
-                    If BarClock > 0 And BarClock < 60 Then
-                        SBar.Volume = SBar.Volume + ((60 - BarClock) / 60 * In1MinBar.Volume)
+                SBar.Volume += In1MinBar.Volume
+
+                ' Open and Close are reordered by minute time only for the bar this method created
+                ' last. For any other existing bar, such as one built from ticks, the branch below
+                ' takes the minute as the latest: Open stays and Close is this minute's close.
+                If CurrBigBarDtTm = BarStartDtTm Then
+                    If In1MinBar.BarDtTm < CurrBigBarEarliestOpen Then
+                        SBar.Open = In1MinBar.Open
+                        CurrBigBarEarliestOpen = In1MinBar.BarDtTm
                     End If
+                    If In1MinBar.BarDtTm > CurrBigBarLatestClose Then
+                        SBar.Close = In1MinBar.Close
+                        If In1MinBar.TotVol > 0 Then
+                            SBar.TotVol = In1MinBar.TotVol
+                        End If
+                        CurrBigBarLatestClose = In1MinBar.BarDtTm
+                    End If
+                    ' This applies only when the first tick came 1 to 59 seconds before this
+                    ' minute's stamp. With the first tick at 09:31:20 and the minute at 09:32:00,
+                    ' BarClock is 40, so 20/60 of the minute's volume (100 of 300) is added on top
+                    ' of the full amount already added. The Double result is converted to Long.
+                    If earliestTickTime < In1MinBar.BarDtTm Then
+                        BarClock = (DateDiff(DateInterval.Second, earliestTickTime, In1MinBar.BarDtTm))
+                        If BarClock > 0 And BarClock < 60 Then
+                            SBar.Volume = SBar.Volume + ((60 - BarClock) / 60 * In1MinBar.Volume)
+                        End If
+                    End If
+                    SetBar(GBR.RelBar, SBar)
+                Else
+                    SBar.Close = In1MinBar.Close
+                    If In1MinBar.High > SBar.High Then SBar.High = In1MinBar.High
+                    If In1MinBar.Low < SBar.Low Then SBar.Low = In1MinBar.Low
+                    If earliestTickTime < In1MinBar.BarDtTm Then
+                        BarClock = (DateDiff(DateInterval.Second, earliestTickTime, In1MinBar.BarDtTm))
+                        If BarClock > 0 And BarClock < 60 Then
+                            SBar.Volume = SBar.Volume + ((60 - BarClock) / 60 * In1MinBar.Volume)
+                        End If
+                    End If
+                    SetBar(GBR.RelBar, SBar)
                 End If
-                SetBar(GBR.RelBar, SBar)
+            Else
+                SBar.BarDtTm = BarStartDtTm
+                SBar.Open = In1MinBar.Open
+                SBar.Close = In1MinBar.Close
+                SBar.High = In1MinBar.High
+                SBar.Low = In1MinBar.Low
+                SBar.Volume = In1MinBar.Volume
+                ' TotVol stays 0 when the minute bar reports no cumulative volume.
+                If In1MinBar.TotVol > 0 Then
+                    SBar.TotVol = In1MinBar.TotVol
+                End If
+
+                ' GetBar has just found no bar at this time, so AddBar inserts it in time order.
+                ' At a full ArraySize, a bar older than every stored bar is not kept.
+                AddBar(SBar, False)
+
+                ' Starts tracking this bar so later minutes for it can be ordered by time.
+                CurrBigBarDtTm = SBar.BarDtTm
+                CurrBigBarEarliestOpen = In1MinBar.BarDtTm
+                CurrBigBarLatestClose = In1MinBar.BarDtTm
             End If
-        Else
-            SBar.BarDtTm = BarStartDtTm
-            SBar.Open = In1MinBar.Open
-            SBar.Close = In1MinBar.Close
-            SBar.High = In1MinBar.High
-            SBar.Low = In1MinBar.Low
-            SBar.Volume = In1MinBar.Volume
-            ' TotVol stays 0 when the minute bar reports no cumulative volume.
-            If In1MinBar.TotVol > 0 Then
-                SBar.TotVol = In1MinBar.TotVol
-            End If
 
-            ' GetBar has just found no bar at this time, so AddBar inserts it in time order.
-            ' At a full ArraySize, a bar older than every stored bar is not kept.
-            AddBar(SBar, False)
-
-            ' Starts tracking this bar so later minutes for it can be ordered by time.
-            CurrBigBarDtTm = SBar.BarDtTm
-            CurrBigBarEarliestOpen = In1MinBar.BarDtTm
-            CurrBigBarLatestClose = In1MinBar.BarDtTm
-        End If
-
-        CurrBarmutex.ReleaseMutex()
+        Finally
+            CurrBarmutex.ReleaseMutex()
+        End Try
 
     End Function
 
@@ -834,49 +837,52 @@ Public Class SecondHistory
         Dim NewBar As Boolean
 
         CurrBarmutex.WaitOne()
+        Try
 
-        'Get the bar we're currently working with.  It could be bar #1 at the end, or it could be a bar in the middle
-        GetBarRes = GetBar(0)
+            'Get the bar we're currently working with.  It could be bar #1 at the end, or it could be a bar in the middle
+            GetBarRes = GetBar(0)
 
-        If GetBarRes.ValidBar Then
-            CurrBar = GetBarRes.Bar
+            If GetBarRes.ValidBar Then
+                CurrBar = GetBarRes.Bar
 
-            'We found a bar, now see if it's the current bar, or if we need to backfill
-            If CurrBar.BarDtTm = TickDtTm Then
-                NewBar = False
+                'We found a bar, now see if it's the current bar, or if we need to backfill
+                If CurrBar.BarDtTm = TickDtTm Then
+                    NewBar = False
+                Else
+                    NewBar = True
+                End If
             Else
+                'We need to create a new bar
                 NewBar = True
             End If
-        Else
-            'We need to create a new bar
-            NewBar = True
-        End If
 
-        If NewBar Then
-            'We need to create a new bar
-            GuessBar.BarDtTm = TickDtTm
-            GuessBar.Open = TickPrice
-            GuessBar.High = TickPrice
-            GuessBar.Low = TickPrice
-            GuessBar.Close = TickPrice
-            AddBar(GuessBar, True)
-        Else
-            'Existing bar
-            If TickPrice > GetBarRes.Bar.High Then
-                CurrBar.High = TickPrice
+            If NewBar Then
+                'We need to create a new bar
+                GuessBar.BarDtTm = TickDtTm
+                GuessBar.Open = TickPrice
+                GuessBar.High = TickPrice
+                GuessBar.Low = TickPrice
+                GuessBar.Close = TickPrice
+                AddBar(GuessBar, True)
             Else
-                CurrBar.High = GetBarRes.Bar.High
+                'Existing bar
+                If TickPrice > GetBarRes.Bar.High Then
+                    CurrBar.High = TickPrice
+                Else
+                    CurrBar.High = GetBarRes.Bar.High
+                End If
+                If TickPrice < GetBarRes.Bar.Low Then
+                    CurrBar.Low = TickPrice
+                Else
+                    CurrBar.Low = GetBarRes.Bar.Low
+                End If
+                CurrBar.Close = TickPrice
+                History(0) = CurrBar
             End If
-            If TickPrice < GetBarRes.Bar.Low Then
-                CurrBar.Low = TickPrice
-            Else
-                CurrBar.Low = GetBarRes.Bar.Low
-            End If
-            CurrBar.Close = TickPrice
-            History(0) = CurrBar
-        End If
 
-        CurrBarmutex.ReleaseMutex()
+        Finally
+            CurrBarmutex.ReleaseMutex()
+        End Try
     End Function
 
 
@@ -893,100 +899,106 @@ Public Class SecondHistory
         Dim NewBarDtTm As DateTime
 
         CurrBarmutex.WaitOne()
+        Try
 
-        If earliestTickTime = DateTime.MaxValue Then
-            earliestTickTime = TickDtTm
-        End If
-
-        If TickDtTm > TickTm Then
-            TickTm = TickDtTm
-        End If
-
-        'Get the bar we're currently working with.  It could be bar #1 at the end, or it could be a bar in the middle
-        Dim CreateBar As Boolean = False
-        GetBarRes = GetBar(0)
-
-        If GetBarRes.ValidBar Then
-            CurrBar = GetBarRes.Bar
-
-            ' For intraday periods the bar time marks the window's end. With Per 5, bar 09:35
-            ' takes ticks from 09:30:00 up to, but not including, 09:35:00. For Per 1440 or
-            ' more the window starts at the bar time and spans one day.
-            If Per < 1440 Then
-                OpenTickDT = DateAdd(DateInterval.Minute, 0 - Per, CurrBar.BarDtTm)
-                CloseTickDT = CurrBar.BarDtTm
-            Else
-                OpenTickDT = CurrBar.BarDtTm
-                CloseTickDT = DateAdd(DateInterval.Day, 1, OpenTickDT)
+            If earliestTickTime = DateTime.MaxValue Then
+                earliestTickTime = TickDtTm
             End If
-            If TickDtTm >= OpenTickDT And TickDtTm < CloseTickDT Then
-                Dim oldvol As Integer = GetBarRes.Bar.Volume
-                CurrBar.BarDtTm = GetBarRes.Bar.BarDtTm
-                CurrBar.Open = GetBarRes.Bar.Open
-                If TickPrice > GetBarRes.Bar.High Then
-                    CurrBar.High = TickPrice
+
+            If TickDtTm > TickTm Then
+                TickTm = TickDtTm
+            End If
+
+            'Get the bar we're currently working with.  It could be bar #1 at the end, or it could be a bar in the middle
+            Dim CreateBar As Boolean = False
+            GetBarRes = GetBar(0)
+
+            If GetBarRes.ValidBar Then
+                CurrBar = GetBarRes.Bar
+
+                ' For intraday periods the bar time marks the window's end. With Per 5, bar 09:35
+                ' takes ticks from 09:30:00 up to, but not including, 09:35:00. For Per 1440 or
+                ' more the window starts at the bar time and spans one day.
+                If Per < 1440 Then
+                    OpenTickDT = DateAdd(DateInterval.Minute, 0 - Per, CurrBar.BarDtTm)
+                    CloseTickDT = CurrBar.BarDtTm
                 Else
-                    CurrBar.High = GetBarRes.Bar.High
+                    OpenTickDT = CurrBar.BarDtTm
+                    CloseTickDT = DateAdd(DateInterval.Day, 1, OpenTickDT)
                 End If
-                If TickPrice < GetBarRes.Bar.Low Then
-                    CurrBar.Low = TickPrice
+                If TickDtTm >= OpenTickDT And TickDtTm < CloseTickDT Then
+                    Dim oldvol As Long = GetBarRes.Bar.Volume
+                    CurrBar.BarDtTm = GetBarRes.Bar.BarDtTm
+                    CurrBar.Open = GetBarRes.Bar.Open
+                    If TickPrice > GetBarRes.Bar.High Then
+                        CurrBar.High = TickPrice
+                    Else
+                        CurrBar.High = GetBarRes.Bar.High
+                    End If
+                    If TickPrice < GetBarRes.Bar.Low Then
+                        CurrBar.Low = TickPrice
+                    Else
+                        CurrBar.Low = GetBarRes.Bar.Low
+                    End If
+                    CurrBar.Close = TickPrice
+                    ' Volume accumulates the tick's increment, while TotVol is replaced by the
+                    ' feed's running total.
+                    CurrBar.Volume = GetBarRes.Bar.Volume + TickIncVol
+                    CurrBar.TotVol = TickTotVol
+                    History(0) = CurrBar
+                    RaiseEvent NewTick(CurrBar)
+                    AddedTicksToBarDtTm = CurrBar.BarDtTm
                 Else
-                    CurrBar.Low = GetBarRes.Bar.Low
+                    CreateBar = True 'have a bar, but not current so have create new bar
                 End If
-                CurrBar.Close = TickPrice
-                ' Volume accumulates the tick's increment, while TotVol is replaced by the
-                ' feed's running total.
-                CurrBar.Volume = GetBarRes.Bar.Volume + TickIncVol
-                CurrBar.TotVol = TickTotVol
-                History(0) = CurrBar
-                RaiseEvent NewTick(CurrBar)
-                AddedTicksToBarDtTm = CurrBar.BarDtTm
             Else
-                CreateBar = True 'have a bar, but not current so have create new bar
+                'We need to create a new bar
+                CreateBar = True
             End If
-        Else
-            'We need to create a new bar
-            CreateBar = True
-        End If
-        ' A tick older than the newest bar's window fails both tests and is dropped. Only a
-        ' tick at or after CloseTickDT, or the first tick with no history, starts a new bar.
-        If CreateBar AndAlso ((Not GetBarRes.ValidBar) Or (GetBarRes.ValidBar And TickDtTm >= CloseTickDT)) Then 'this call when new day
+            ' A tick older than the newest bar's window fails both tests and is dropped. Only a
+            ' tick at or after CloseTickDT, or the first tick with no history, starts a new bar.
+            If CreateBar AndAlso ((Not GetBarRes.ValidBar) Or (GetBarRes.ValidBar And TickDtTm >= CloseTickDT)) Then 'this call when new day
 
-            ' The bar end is the next Per boundary strictly after the tick's minute, and
-            ' seconds are ignored. With Per 5, 09:32:10 gives 575 minutes (09:35). A tick at
-            ' exactly 09:35:00 gives 580 (09:40), matching the half-open window above.
-            MinsOfDay = TickDtTm.Hour * 60 + TickDtTm.Minute
-            MinsOfDay = (Int(MinsOfDay / Per) + 1) * Per
-            BarHr = Int(MinsOfDay / 60)
-            BarMin = MinsOfDay - (Int(MinsOfDay / 60) * 60)
-            Dim time As String = TickDtTm.ToShortDateString + " " + CStr(BarHr) + ":" + BarMin.ToString("D2")
+                ' The bar end is the next Per boundary strictly after the tick's minute, and
+                ' seconds are ignored. With Per 5, 09:32:10 gives 575 minutes (09:35). A tick at
+                ' exactly 09:35:00 gives 580 (09:40), matching the half-open window above. For
+                ' Per 1440 or more the bar is stamped at the tick's midnight, where its window
+                ' above starts.
+                MinsOfDay = TickDtTm.Hour * 60 + TickDtTm.Minute
+                MinsOfDay = (Int(MinsOfDay / Per) + 1) * Per
+                If Per >= 1440 Then MinsOfDay = 0
+                BarHr = Int(MinsOfDay / 60)
+                BarMin = MinsOfDay - (Int(MinsOfDay / 60) * 60)
+                Dim time As String = TickDtTm.ToShortDateString + " " + CStr(BarHr) + ":" + BarMin.ToString("D2")
 
-            NewBarDtTm = (TickDtTm.ToShortDateString)
-            ' A boundary of 1440 minutes is midnight of the next day. For example, Per 60 and
-            ' a tick at 23:15 give a bar at 00:00 the following day.
-            If BarHr = 24 Then
-                BarHr = 0
-                NewBarDtTm = DateAdd(DateInterval.Day, 1, NewBarDtTm)
+                NewBarDtTm = (TickDtTm.ToShortDateString)
+                ' A boundary of 1440 minutes is midnight of the next day. For example, Per 60 and
+                ' a tick at 23:15 give a bar at 00:00 the following day.
+                If BarHr = 24 Then
+                    BarHr = 0
+                    NewBarDtTm = DateAdd(DateInterval.Day, 1, NewBarDtTm)
+                End If
+
+                ' Captures the cumulative volume from before this bar's first tick.
+                StartBarTotVol = LastTotVol
+                ' The bar time is rebuilt from a short date string plus H:MM text, so it depends
+                ' on the current culture parsing its own date format.
+                GuessBar.BarDtTm = (NewBarDtTm.ToShortDateString + " " + CStr(BarHr) + ":" + BarMin.ToString("D2"))
+                GuessBar.Open = TickPrice
+                GuessBar.High = TickPrice
+                GuessBar.Low = TickPrice
+                GuessBar.Close = TickPrice
+                AccumVol = TickIncVol
+                GuessBar.Volume = TickIncVol
+                GuessBar.TotVol = TickTotVol
+                AddBar(GuessBar, True)
+                AddedTicksToBarDtTm = GuessBar.BarDtTm
+
             End If
-
-            ' Captures the cumulative volume from before this bar's first tick.
-            StartBarTotVol = LastTotVol
-            ' The bar time is rebuilt from a short date string plus H:MM text, so it depends
-            ' on the current culture parsing its own date format.
-            GuessBar.BarDtTm = (NewBarDtTm.ToShortDateString + " " + CStr(BarHr) + ":" + BarMin.ToString("D2"))
-            GuessBar.Open = TickPrice
-            GuessBar.High = TickPrice
-            GuessBar.Low = TickPrice
-            GuessBar.Close = TickPrice
-            AccumVol = TickIncVol
-            GuessBar.Volume = TickIncVol
-            GuessBar.TotVol = TickTotVol
-            AddBar(GuessBar, True)
-            AddedTicksToBarDtTm = GuessBar.BarDtTm
-
-        End If
-        LastTotVol = TickTotVol
-        CurrBarmutex.ReleaseMutex()
+            LastTotVol = TickTotVol
+        Finally
+            CurrBarmutex.ReleaseMutex()
+        End Try
 
         Return NewBar
 
@@ -1001,67 +1013,70 @@ Public Class SecondHistory
         Dim RetVal As Boolean = True
 
         CurrBarmutex.WaitOne()
+        Try
 
 
-        If earliestTickTime = DateTime.MaxValue Then
-            earliestTickTime = TickDtTm
-        End If
-
-        If TickDtTm > TickTm Then
-            TickTm = TickDtTm
-        End If
-
-        'Get the bar we're currently working with.  It could be bar #1 at the end, or it could be a bar in the middle
-        Dim CreateBar As Boolean = False
-        GetBarRes = GetBar(0)
-
-        If GetBarRes.ValidBar Then
-            'Get the current bar
-            If TradesInCurrBar < Period Then
-                CurrBar = GetBarRes.Bar
-
-                If TickPrice > GetBarRes.Bar.High Then
-                    CurrBar.High = TickPrice
-                Else
-                    CurrBar.High = GetBarRes.Bar.High
-                End If
-                If TickPrice < GetBarRes.Bar.Low Then
-                    CurrBar.Low = TickPrice
-                Else
-                    CurrBar.Low = GetBarRes.Bar.Low
-                End If
-                CurrBar.Close = TickPrice
-                CurrBar.Volume = GetBarRes.Bar.Volume + TickIncVol
-                CurrBar.TotVol = TickTotVol
-                LastTotVol = TickTotVol
-                History(0) = CurrBar
-                AddedTicksToBarDtTm = CurrBar.BarDtTm
-                RaiseEvent NewTick(CurrBar)
-                TradesInCurrBar += 1 'increment bar trade counter
-            Else
-                CreateBar = True 'have a bar, but not current so have create new bar
+            If earliestTickTime = DateTime.MaxValue Then
+                earliestTickTime = TickDtTm
             End If
-        Else
-            'We need to create a new bar
-            CreateBar = True
-        End If
-        If CreateBar Then
-            'We need to create a new bar
-            CurrBar.BarDtTm = TickDtTm
-            CurrBar.Open = TickPrice
-            CurrBar.High = TickPrice
-            CurrBar.Low = TickPrice
-            CurrBar.Close = TickPrice
-            CurrBar.Volume = TickIncVol
-            CurrBar.TotVol = TickTotVol
-            ' AddNextBar always makes this the newest bar, regardless of timestamps or
-            ' ArraySize.
-            AddNextBar(CurrBar)
-            AddedTicksToBarDtTm = CurrBar.BarDtTm
-            TradesInCurrBar = 1 'int the new bar so set trade counter to 1
-        End If
 
-        CurrBarmutex.ReleaseMutex()
+            If TickDtTm > TickTm Then
+                TickTm = TickDtTm
+            End If
+
+            'Get the bar we're currently working with.  It could be bar #1 at the end, or it could be a bar in the middle
+            Dim CreateBar As Boolean = False
+            GetBarRes = GetBar(0)
+
+            If GetBarRes.ValidBar Then
+                'Get the current bar
+                If TradesInCurrBar < Period Then
+                    CurrBar = GetBarRes.Bar
+
+                    If TickPrice > GetBarRes.Bar.High Then
+                        CurrBar.High = TickPrice
+                    Else
+                        CurrBar.High = GetBarRes.Bar.High
+                    End If
+                    If TickPrice < GetBarRes.Bar.Low Then
+                        CurrBar.Low = TickPrice
+                    Else
+                        CurrBar.Low = GetBarRes.Bar.Low
+                    End If
+                    CurrBar.Close = TickPrice
+                    CurrBar.Volume = GetBarRes.Bar.Volume + TickIncVol
+                    CurrBar.TotVol = TickTotVol
+                    LastTotVol = TickTotVol
+                    History(0) = CurrBar
+                    AddedTicksToBarDtTm = CurrBar.BarDtTm
+                    RaiseEvent NewTick(CurrBar)
+                    TradesInCurrBar += 1 'increment bar trade counter
+                Else
+                    CreateBar = True 'have a bar, but not current so have create new bar
+                End If
+            Else
+                'We need to create a new bar
+                CreateBar = True
+            End If
+            If CreateBar Then
+                'We need to create a new bar
+                CurrBar.BarDtTm = TickDtTm
+                CurrBar.Open = TickPrice
+                CurrBar.High = TickPrice
+                CurrBar.Low = TickPrice
+                CurrBar.Close = TickPrice
+                CurrBar.Volume = TickIncVol
+                CurrBar.TotVol = TickTotVol
+                ' AddNextBar always makes this the newest bar, regardless of timestamps or
+                ' ArraySize.
+                AddNextBar(CurrBar)
+                AddedTicksToBarDtTm = CurrBar.BarDtTm
+                TradesInCurrBar = 1 'int the new bar so set trade counter to 1
+            End If
+
+        Finally
+            CurrBarmutex.ReleaseMutex()
+        End Try
 
         Return RetVal
 
@@ -1075,12 +1090,13 @@ Public Class SecondHistory
         If Not History Is Nothing Then
             ' The only remaining bar is never removed.
             If NumBars > 1 Then
-                ' Bars shift one place toward index 0. The array keeps its length, so the last
-                ' slot still holds a copy of the previously oldest bar.
+                ' Bars shift one place toward index 0, and the array drops its last slot, which
+                ' would still hold a copy of the previously oldest bar.
                 For i = 0 To UBound(History) - 1
                     History(i) = History(i + 1)
                 Next
                 NumBars -= 1
+                ReDim Preserve History(NumBars - 1)
             Else
                 RemoveCurrentBar = False
             End If
@@ -1254,6 +1270,8 @@ Public Class SecondHistory
                 'MFM = Volume x [(Close - Low) - (High - Close)]/ (High - Low) 
                 '   where MFM = Money Flow Volum
                 MFMVol = (((History(i).Close - History(i).Low) - (History(i).High - History(i).Close)) / (History(i).High - History(i).Low)) * History(i).Volume
+                ' A bar with no range (High = Low) adds no money flow, only its volume.
+                If History(i).High = History(i).Low Then MFMVol = 0.0
                 CMFSum += MFMVol
                 CMFVolSum += History(i).Volume
             Next i
@@ -1390,7 +1408,7 @@ Public Class SecondHistory
         Dim AF As Double = 0.02
         Dim CurrSAR, PrevSAR As Double
         Dim StartDown, StartUp, InDownTrend, InUpTrend As Boolean
-        Dim SwitchOver As Int16 = 0 '-1 = stay in Down Trend, +1 = stay in Up Trend, 0 = flip direction
+        Dim SwitchOver As Int16 = 0 '+1 = switch to Down Trend, -1 = switch to Up Trend, 0 = stay in trend
         Dim UDInd As String = ""
         Dim NewExtreme As Boolean
         Dim CountInTrend As Integer
@@ -1404,7 +1422,7 @@ Public Class SecondHistory
         'if current high is > previous high and current low > previous low, start up trend
         'if current high is < previous high and current low < previous low, start down trend
 
-        If (UpThruBar >= (BarCount - 2)) Then 'Make sure we have enough bars
+        If (Math.Abs(UpThruBar) >= (BarCount - 2)) Then 'Make sure we have enough bars
             BadParm = True
         End If
 
@@ -1417,7 +1435,8 @@ Public Class SecondHistory
 
             Next i
 
-            If SAREmptyValue > -1 Then
+            ' Until a trend has started (UDInd still empty) the value is 0, not a SAR.
+            If SAREmptyValue > -1 And UDInd <> "" Then
                 SARValue.RC = SMA_RC_GOOD
                 SARValue.Value = SAREmptyValue
             Else
@@ -1445,10 +1464,10 @@ Public Class SecondHistory
         ' StartUp and StartDown are never cleared once set, so they re-seed SwitchOver at the
         ' start of every call before the trend blocks below overwrite it.
         If StartUp Then
-            SwitchOver = 1
+            SwitchOver = -1
         End If
         If StartDown Then
-            SwitchOver = -1
+            SwitchOver = 1
         End If
         If (Not StartUp And Not StartDown) AndAlso (Not InDownTrend And Not InUpTrend) Then
             If (History(Idx).High > History(Idx + 1).High And History(Idx).Low > History(Idx + 1).Low) Then StartUp = True
@@ -1780,11 +1799,12 @@ Public Class SecondHistory
         Dim CurrSum As Double = 0.0
         Dim PeriodCount As Integer = 0
 
-        If ((BarCount - (Period1 + Period2) - 1) > (0 - UpThruBar)) Then
+        ' The oldest SlowK, at UpThruBar - Period2 + 1, checks its own bar count, so this needs
+        ' Period2 - 1 bars more than CalcStochSlowK.
+        If ((BarCount - (Period1 + Period2 + Period2)) > (0 - UpThruBar)) Then
             If Period2 > 0 Then
                 ' The loop runs over relative bar numbers. With UpThruBar 0 and Period2 3 it
-                ' averages SlowK at -2, -1 and 0. Each inner call checks its own bar count,
-                ' and one that fails adds -1.0 to the sum.
+                ' averages SlowK at -2, -1 and 0.
                 For i = (UpThruBar - Period2 + 1) To (UpThruBar)
                     CurrSum += CalcStochSlowK(i, Period1, Period2).Value
                     PeriodCount += 1
@@ -1826,7 +1846,8 @@ Public Class SecondHistory
             BadParm = True
         End If
 
-        If NumBars < (0 - UpThruBar + Period) Then 'Make sure we have enough bars to compute the requested SMA
+        ' Each true range reads the close of the bar before it, so one bar more than Period.
+        If NumBars < (0 - UpThruBar + Period + 1) Then 'Make sure we have enough bars to compute the requested SMA
             BadParm = True
         End If
 
@@ -1846,8 +1867,7 @@ Public Class SecondHistory
                 ImmedTR = Math.Max(PRng, PDn)
                 ImmedTR = Math.Max(ImmedTR, PUp)
                 ' The first Period ranges are averaged to seed the value. After that the
-                ' weight is 2 / (Period + 1), for example 0.133 for Period 14. If fewer than
-                ' Period ranges fit, the result stays 0.0 with RC GOOD.
+                ' weight is 2 / (Period + 1), for example 0.133 for Period 14.
                 If IdxTR < Period Then
                     CPrice += ImmedTR
                     ATRVal = 0.0
@@ -1901,7 +1921,8 @@ Public Class SecondHistory
             BadParm = True
         End If
 
-        If NumBars < (0 - UpThruBar + Period) Then 'Make sure we have enough bars to compute the requested SMA
+        ' Each true range reads the close of the bar before it, so one bar more than Period.
+        If NumBars < (0 - UpThruBar + Period + 1) Then 'Make sure we have enough bars to compute the requested SMA
             BadParm = True
         End If
 
