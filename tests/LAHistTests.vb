@@ -210,6 +210,10 @@ Public Class LAHistTests
         Assert.Equal(LAHist.LAHist.SMA_RC_UNABLE, H.CalcATRSMA(0, 6).RC)
         ' Slow %D over 2 needs the slow %K of bar -1, which has too few bars.
         Assert.Equal(LAHist.LAHist.SMA_RC_UNABLE, H.CalcStochSlowD(0, 2, 2).RC)
+        ' SAR reads two bars older than each step; bar -4 has only one, and by bar -3 no trend
+        ' has started yet.
+        Assert.Equal(LAHist.LAHist.SMA_RC_UNABLE, H.CalcSAR(-4, 0.02, 0.2).RC)
+        Assert.Equal(LAHist.LAHist.SMA_RC_INCOMPLT, H.CalcSAR(-3, 0.02, 0.2).RC)
     End Sub
 
     ' Removing the forming bar and adding a newer one leaves six bars, the oldest once.

@@ -160,14 +160,18 @@ Public Class SecondHistoryTests
     End Sub
 
     ' A bar with High = Low adds no money flow: bars 09:07 (no range, 100), 09:06 (+200) and
-    ' 09:05 (-100) give 100 / 400.
+    ' 09:05 (-100) give 100 / 400. Three flat bars give %K the neutral 50 and CCI 0.
     <Fact>
-    Public Sub CMFTakesNoMoneyFlowFromABarWithNoRange()
+    Public Sub FlatBarsGiveNumbers()
         Dim H As SecondHistory.SecondHistory = SixBars()
         H.AddBar(MakeBar(New Date(2026, 3, 10, 9, 7, 0), 14, 14, 14, 14, 100), False)
         Dim R As SecondHistory.SecondHistory.CalcResult = H.CalcCMF(0, 3)
         Assert.Equal(SecondHistory.SecondHistory.SMA_RC_GOOD, R.RC)
         Assert.Equal(0.25, R.Value, 5)
+        H.AddBar(MakeBar(New Date(2026, 3, 10, 9, 8, 0), 14, 14, 14, 14, 100), False)
+        H.AddBar(MakeBar(New Date(2026, 3, 10, 9, 9, 0), 14, 14, 14, 14, 100), False)
+        Assert.Equal(50.0, H.CalcStochFastK(0, 3).Value, 5)
+        Assert.Equal(0.0, H.CalcCCI(0, 3).Value, 5)
     End Sub
 
     ' Daily bars (Per 1440) are stamped at the day's midnight and take all of that day's ticks.

@@ -1785,14 +1785,15 @@ Public Class LAHist
         Dim CountInTrend As Integer
         Dim AF As Double
         InParmErr = False
-        If UpThruBar < BarCount - 2 Then
+        If Math.Abs(UpThruBar) < BarCount - 2 Then
             'Since Bar is reverse ordered 0 = latest bar, start from the oldest bars
             For BarIdx = (BarCount - 3) To 0 - UpThruBar Step -1
                 SarStopValue = InnerSARCalc(BarIdx, InitAcceFact, CurrSAR, PrevSAR, _
                                 StartDown, StartUp, InDownTrend, InUpTrend, SwitchOver, _
                                 UDInd, NewExtreme, CountInTrend, HighHigh, LowLow, AccFact, AccLimit)
             Next BarIdx
-            If SarStopValue > -1 Then
+            ' Until a trend has started (UDInd still empty) the value is 0, not a SAR.
+            If SarStopValue > -1 And UDInd <> "" Then
                 SarStop.RC = SMA_RC_GOOD
                 SarStop.Value = SarStopValue
             Else
@@ -1819,13 +1820,13 @@ Public Class LAHist
             ByVal AccFact As Double, ByVal AccLimit As Double)
         NewExtreme = False
         PrevSAR = CurrSAR
-        ' SwitchOver is first taken from StartUp or StartDown. The trend blocks below may
-        ' overwrite it before it is acted on.
+        ' SwitchOver is first taken from StartUp (-1, into an up trend) or StartDown (1, into a
+        ' down trend). The trend blocks below may overwrite it before it is acted on.
         If StartUp Then
-            SwitchOver = 1
+            SwitchOver = -1
         End If
         If StartDown Then
-            SwitchOver = -1
+            SwitchOver = 1
         End If
         If Not StartUp And Not StartDown Then
             If Not InDownTrend And Not InUpTrend Then

@@ -1752,8 +1752,9 @@ Public Class SecondHistory
 
             StochFastK.RC = SMA_RC_GOOD
             ' For example, close 105 with a lowest low of 100 and a highest high of 110 gives
-            ' 50. A window with no range divides by zero, giving NaN or Infinity.
+            ' 50. A window with no range has no place for the close, so it gives the neutral 50.
             StochFastK.Value = 100.0 * ((History(0 - UpThruBar).Close - LowestL) / (HighestH - LowestL))
+            If HighestH = LowestL Then StochFastK.Value = 50.0
         Else
             StochFastK.Value = -1.0
             StochFastK.RC = SMA_RC_UNABLE
@@ -2829,9 +2830,9 @@ Public Class SecondHistory
             ''NOTE: Consider adding in your INI file the constant 0.015
             RetVal.RC = SMA_RC_GOOD
             ' 0.015 is the usual CCI scaling constant. For example, typical price 105, SMA 100
-            ' and deviation 2 give 166.7. If all typical prices are equal, 0/0 gives NaN with
-            ' RC GOOD.
+            ' and deviation 2 give 166.7. If all typical prices are equal, the value is 0.
             RetVal.Value = (typprice - SumPrices) / (0.015 * Avgprice)
+            If Avgprice = 0 Then RetVal.Value = 0.0
 
         Else
             RetVal.Value = -1.0
