@@ -34,6 +34,7 @@ Public Class GFApiTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         G.Dispose()
+        UseZone(Nothing)
         Environment.SetEnvironmentVariable("GF_API_DATA", Nothing)
         For Each Dir As String In {Folder, Folder & "-away"}
             If Directory.Exists(Dir) Then Directory.Delete(Dir, True)
@@ -122,9 +123,11 @@ Public Class GFApiTests
     End Sub
 
     <Theory>
-    <InlineData(False, 1, 60)>
-    <InlineData(True, 10, 10)>
-    Public Sub SubscribeHistSendsBarsBuiltFromTheTicksAndKeepsThemUpdated(SecondBars As Boolean, Period As Integer, SpanSecs As Integer)
+    <InlineData(False, 1, 60, Nothing)>
+    <InlineData(True, 10, 10, Nothing)>
+    <InlineData(False, 1, 60, "Asia/Kolkata")>
+    Public Sub SubscribeHistSendsBarsBuiltFromTheTicksAndKeepsThemUpdated(SecondBars As Boolean, Period As Integer, SpanSecs As Integer, Zone As String)
+        UseZone(Zone) ' bars are stamped in local time, a half-hour offset too
         LogOn()
         Dim T0 As Date = Order(7).Timestamp ' placed at logon
         Dim Bars As New Dictionary(Of Date, LAHist.LAHist.Bar) ' a resent bar replaces the one held
@@ -144,7 +147,7 @@ Public Class GFApiTests
             Dim At As Date = T0.AddSeconds(Expected(i).Item1)
             Dim Open As New Date(At.Ticks - At.Ticks Mod Span)
             Dim B = Bars(Bars.Keys.OrderBy(Function(k) k).ElementAt(i))
-            Assert.Equal(Open.AddHours(TimeZone.CurrentTimeZone.GetUtcOffset(Open).Hours), B.BarDtTm)
+            Assert.Equal(Open.Add(TimeZone.CurrentTimeZone.GetUtcOffset(Open)), B.BarDtTm)
             Assert.Equal((Expected(i).Item2, Expected(i).Item3, Expected(i).Item4, Expected(i).Item5, CLng(Expected(i).Item6)),
                          (B.Open, B.High, B.Low, B.Close, B.Volume))
         Next
@@ -178,6 +181,51 @@ Public Class GFApiTests
         G.SubscribePrices(ESH7())
         Assert.True(WaitFor(Function() Got IsNot Nothing))
         Assert.Equal(New Object() {"ESH7", 100.0, 103.0, 100.0, 102.0, 102.0, 102.25, 10, 2.0, T0.AddSeconds(-60)}, Got)
+    End Sub
+
+    <Fact>
+    Public Sub RepeatedConnectsLookupsAndSubscriptionsRaiseEachResultOnce()
+        G.Connect("demo", "wrong", GFAPI.EnvType.API)
+        Assert.True(WaitFor(Function() Has("Failed Invalid User or Password")))
+        LogOn()
+        Dim Found As List(Of IContract) = Nothing, Lookups, Prices, Doms, FirstBars As Integer
+        AddHandler G.LookUpResults, Sub(ReqID, Contracts)
+                                        Found = Contracts
+                                        Interlocked.Increment(Lookups)
+                                    End Sub
+        AddHandler G.PriceUpdate, Sub(Sym, O, H, L, Last, Bid, Ask, Vol, Chg, LastDtTm) If Sym = "MESH7" Then Interlocked.Increment(Prices)
+        AddHandler G.DOMUpdate, Sub(Sym, A, B) Interlocked.Increment(Doms)
+        AddHandler G.BarUpdate, Sub(S, B) If B.Open = 100 Then Interlocked.Increment(FirstBars) ' the -180 tick's bar
+        G.LookUpContracts(G.GetBaseContract("Equity", "ES"))
+        G.LookUpContracts(G.GetBaseContract("Equity", "ES"))
+        Assert.True(WaitFor(Function() Lookups >= 2))
+        For Each C As IContract In Found ' ESH7 and MESH7, which has no ticks
+            Dim Comm As New Commodity With {.Symbol = C.Symbol, .GFContract = C}
+            G.SubscribePrices(Comm)
+            G.SubscribeDOM(Comm)
+            G.SubscribeHist(Comm, 1, Date.Now.AddHours(-1))
+        Next
+        Assert.True(WaitFor(Function() Doms >= 2 AndAlso Prices >= 1 AndAlso FirstBars >= 1))
+        Thread.Sleep(300)
+        Assert.Equal({"Failed Invalid User or Password", "Connected"}, Seen)
+        Assert.Equal({2, 1, 2, 1}, {Lookups, Prices, Doms, FirstBars})
+    End Sub
+
+    <Fact>
+    Public Sub UnsubscribingAfterSubscribingAgainStopsTheNewSubscription()
+        LogOn()
+        Dim T0 As Date = Order(7).Timestamp, Comm As Commodity = ESH7(), Prices As Integer = 0
+        AddHandler G.PriceUpdate, Sub(Sym, O, H, L, Last, Bid, Ask, Vol, Chg, LastDtTm) Interlocked.Increment(Prices)
+        SyncLock G.APILock ' no Advance in between, so neither subscription sends before it stops
+            G.SubscribePrices(Comm)
+            G.UnSubscribePrices(Comm)
+            G.SubscribePrices(Comm)
+            G.UnSubscribePrices(Comm)
+        End SyncLock
+        ' The tick 2 seconds after logon reaches no subscription.
+        WaitFor(Function() Date.UtcNow > T0.AddSeconds(3))
+        Thread.Sleep(100)
+        Assert.Equal(0, Prices)
     End Sub
 
     <Theory>

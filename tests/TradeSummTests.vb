@@ -44,6 +44,18 @@ Friend Module S5Session
         Loop
     End Sub
 
+    Private ReadOnly MachineZone As String = Environment.GetEnvironmentVariable("TZ")
+
+    ''' <summary>
+    ''' Makes Zone (a tz name such as Asia/Kolkata; Nothing for the machine's own) the local time
+    ''' zone. Mono's TimeZone.CurrentTimeZone keeps its zone for a minute, so its field is cleared.
+    ''' </summary>
+    Public Sub UseZone(ByVal Zone As String)
+        Environment.SetEnvironmentVariable("TZ", If(Zone, MachineZone))
+        TimeZoneInfo.ClearCachedData()
+        GetType(TimeZone).GetField("currentTimeZone", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+    End Sub
+
     Public Function SignOn() As MainForm
         Dim Mn As New MainForm
         Mn.GFUserID = "demo"
@@ -181,8 +193,11 @@ Public Class TradeSummTests
         End Try
     End Sub
 
-    <Fact>
-    Public Sub LogTradesWritesTheAccountsOrdersOfTheContract()
+    <Theory>
+    <InlineData(Nothing)>
+    <InlineData("Asia/Kolkata")>
+    Public Sub LogTradesWritesTheAccountsOrdersOfTheContract(ByVal Zone As String)
+        UseZone(Zone)
         Dim OutFile As String = Path.Combine(My.Computer.FileSystem.SpecialDirectories.MyDocuments, "Trades-ESZ6-" & Now.ToString("yyyyMMdd") & ".csv")
         WriteData(DayOrders, DayTicks, "ACC1,ESZ6,1,101")
         Dim Mn As MainForm = SignOn()
@@ -206,7 +221,12 @@ Public Class TradeSummTests
             Assert.Equal(",4,SellShort,2,ESZ6,2,-2", Lines(6).Substring(Lines(6).IndexOf(",")))
             Assert.Equal(",5,CoverShort,2,ESZ6,2,2", Lines(7).Substring(Lines(7).IndexOf(",")))
             Assert.Equal(",11,Sell,3,ESZ6,3,-3", Lines(13).Substring(Lines(13).IndexOf(",")))
+            ' Order 4 and trade 3, which its fill starts, at the local time, a half-hour offset too.
+            Dim At As Date = Date.SpecifyKind(Mn.Ords.First(Function(O) O.ID.ToString = "4").Timestamp, DateTimeKind.Utc).ToLocalTime
+            Assert.Equal(At.ToString, Lines(6).Remove(Lines(6).IndexOf(",")))
+            Assert.Equal(At, CType(Mn.Comms.CommodityList("ESZ6"), Commodity).Trades.TradeList(2).StartTime)
         Finally
+            UseZone(Nothing)
             Dismiss.Dispose()
             Mn.Close()
             File.Delete(OutFile)

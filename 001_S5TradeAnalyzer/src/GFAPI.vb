@@ -148,13 +148,20 @@ Public Class GFAPI
                 ConnContext = New ConnectionContext("prod.gainfutures.com", 9210, User, PassWd, CStr(Live_UUID), True)
         End Select
         ' The login, disconnect and order handlers must be attached before Connect, so the first
-        ' results are not missed.
+        ' results are not missed. Each is removed first, so a Connect after a failed logon does
+        ' not attach it twice.
+        RemoveHandler GFClient.Connection.Aggregate.LoginCompleted, AddressOf LoginComplete
         AddHandler GFClient.Connection.Aggregate.LoginCompleted, AddressOf LoginComplete
+        RemoveHandler GFClient.Connection.Aggregate.LoginFailed, AddressOf GFLoginFailed
         AddHandler GFClient.Connection.Aggregate.LoginFailed, AddressOf GFLoginFailed
+        RemoveHandler GFClient.Connection.Aggregate.Disconnected, AddressOf GFDisconnected
         AddHandler GFClient.Connection.Aggregate.Disconnected, AddressOf GFDisconnected
 
+        RemoveHandler GFClient.Orders.OrderConfirmed, AddressOf GFClient_OnOrderConfirmed
         AddHandler GFClient.Orders.OrderConfirmed, AddressOf GFClient_OnOrderConfirmed
+        RemoveHandler GFClient.Orders.OrderStateChanged, AddressOf GFClient_OnOrderChanged
         AddHandler GFClient.Orders.OrderStateChanged, AddressOf GFClient_OnOrderChanged
+        RemoveHandler GFClient.Orders.OrderFilled, AddressOf GFClient_OnOrderFilled
         AddHandler GFClient.Orders.OrderFilled, AddressOf GFClient_OnOrderFilled
 
         GFClient.Connection.Aggregate.Connect(ConnContext)
@@ -270,6 +277,8 @@ Public Class GFAPI
     End Function
 
     Public Function LookUpContracts(XBaseCon As IBaseContract) As SymbolLookupRequestID
+        ' Removed first, so repeated lookups keep one handler.
+        RemoveHandler GFClient.Contracts.Lookup.SymbolLookupReceived, AddressOf SymbolLookUpReceived
         AddHandler GFClient.Contracts.Lookup.SymbolLookupReceived, AddressOf SymbolLookUpReceived
 
         Dim Builder As New SymbolLookupRequestBuilder
@@ -288,7 +297,9 @@ Public Class GFAPI
     End Sub
 
     Public Sub SubscribePrices(XComm As Commodity)
-        ' Subscribes to price updates, which also carry the best bid and ask
+        ' Subscribes to price updates, which also carry the best bid and ask. The handler is
+        ' removed first, so it is attached once however many contracts are subscribed.
+        RemoveHandler GFClient.Subscriptions.Price.PriceTick, AddressOf GFClient_OnPriceTick
         AddHandler GFClient.Subscriptions.Price.PriceTick, AddressOf GFClient_OnPriceTick
 
         Dim PriceSub As ITickSubscription
@@ -319,8 +330,10 @@ Public Class GFAPI
         ' SubFound guards the index. When the loop completes with no match, i ends at Length,
         ' which is past the array.
         If SubFound Then
-            ' Only the first match is unsubscribed, and its entry stays in the array.
+            ' Only the first match is unsubscribed. Its entry leaves the array, so a later
+            ' subscription to the same contract is the one the next call finds.
             PriceSubscriptions(i).Unsubscribe()
+            PriceSubscriptions = PriceSubscriptions.Where(Function(S, n) n <> i).ToArray
         End If
     End Sub
 
@@ -332,6 +345,7 @@ Public Class GFAPI
     End Sub
 
     Public Sub SubscribeDOM(XComm As Commodity)
+        RemoveHandler GFClient.Subscriptions.Dom.DomChanged, AddressOf GFClient_OnDomChanged
         AddHandler GFClient.Subscriptions.Dom.DomChanged, AddressOf GFClient_OnDomChanged
         Dim DomSub As IDomSubscription
         DomSub = GFClient.Subscriptions.Dom.Subscribe(XComm.GFContract.ID)
@@ -358,8 +372,10 @@ Public Class GFAPI
             Next
         End If
         If SubFound Then
-            ' Only the first match is unsubscribed, and its entry stays in the array.
+            ' Only the first match is unsubscribed. Its entry leaves the array, so a later
+            ' subscription to the same contract is the one the next call finds.
             DOMSubscriptions(i).Unsubscribe()
+            DOMSubscriptions = DOMSubscriptions.Where(Function(S, n) n <> i).ToArray
         End If
     End Sub
 
@@ -506,6 +522,7 @@ Public Class GFAPI
     Public Function SubscribeHist(XComm As Commodity, Period As Integer, StartDate As Date,
                                   Optional TickBars As Boolean = False, Optional Continuous As Boolean = False,
                                   Optional SecondBars As Boolean = False) As IBarSubscription
+        RemoveHandler GFClient.Subscriptions.Bars.BarsReceived, AddressOf GFClient_OnBarsReceived
         AddHandler GFClient.Subscriptions.Bars.BarsReceived, AddressOf GFClient_OnBarsReceived
         Dim BarSub As IBarSubscription = Nothing
 
@@ -583,7 +600,7 @@ Public Class GFAPI
     End Function
 
     Private Sub GFClient_OnBarsReceived(XClient As IGFClient, e As BarsReceivedEventArgs)
-        Dim i As Integer, NewBar As LAHist.LAHist.Bar, HrDif As Integer
+        Dim i As Integer, NewBar As LAHist.LAHist.Bar, HrDif As TimeSpan
         Dim LocalTZ As TimeZone = TimeZone.CurrentTimeZone
         Dim TotalBars = 0
         For i = 0 To UBound(e.Bars)
@@ -599,11 +616,11 @@ Public Class GFAPI
                     ' on the last bar is almost always backwards, so open will do for now
                     NewBar.BarDtTm = e.Bars(i).OpenTimestamp.Date
                 Else
-                    ' Only whole hours are applied, so a +5:30 offset shifts intraday bars by 5
-                    ' hours. The offset is taken at each bar's own timestamp, so bars on either
-                    ' side of a daylight-saving change get different shifts.
-                    HrDif = LocalTZ.GetUtcOffset(e.Bars(i).OpenTimestamp).Hours
-                    NewBar.BarDtTm = e.Bars(i).OpenTimestamp.AddHours(HrDif)
+                    ' The whole local offset is applied, so a +5:30 offset shifts intraday bars by
+                    ' 5 hours 30 minutes. The offset is taken at each bar's own timestamp, so bars
+                    ' on either side of a daylight-saving change get different shifts.
+                    HrDif = LocalTZ.GetUtcOffset(e.Bars(i).OpenTimestamp)
+                    NewBar.BarDtTm = e.Bars(i).OpenTimestamp.Add(HrDif)
                 End If
             End If
 

@@ -50,8 +50,8 @@ Public Class SignIn
 
     ''' <summary>
     ''' Expects one line of six comma-separated fields: balance, mode (L, S or A), user ID, password
-    ''' slot, account slot and program sequence. Any parse error lands in the empty Catch, and
-    ''' controls not yet set keep their designer values.
+    ''' slot, account slot and program sequence. Any parse error lands in the Catch, which closes
+    ''' the file, and controls not yet set keep their designer values.
     ''' </summary>
     Public Sub ReadParm1()
 
@@ -63,10 +63,11 @@ Public Class SignIn
         Dim StartBal As Single
 
         Dim InFile As String = FindMostRecent("parms1.txt")
+        Dim InFileStr As System.IO.StreamReader = Nothing
         If InFile = "" Then
         Else
             Try
-                Dim InFileStr As New System.IO.StreamReader(InFile)
+                InFileStr = New System.IO.StreamReader(InFile)
                 TempString = InFileStr.ReadLine
 
                 ' In VB, comparing a string with Nothing is also true for "", so an empty first
@@ -127,7 +128,8 @@ Public Class SignIn
                 InFileStr.Close()
 
             Catch ex As Exception
-
+                ' A malformed line still releases the file, so WriteParm1 can replace it on close.
+                If InFileStr IsNot Nothing Then InFileStr.Close()
             End Try
 
         End If

@@ -264,7 +264,7 @@ Public Class TradeSumm
         Dim tstruct As NewFillStruct
         Dim NewFills As NewFillStruct()
         Dim ordside As GF.Api.Values.Orders.OrderSide
-        Dim xhrs As Integer
+        Dim xhrs As TimeSpan
         Dim tz As TimeZone = TimeZone.CurrentTimeZone
         Dim NewPos As Integer
         Dim posflipsw As Boolean
@@ -340,11 +340,11 @@ Public Class TradeSumm
                                 ' before the offset shift below.
                                 RequestSecondData(xcomm, xfill.Timestamp)
 
-                                ' Only the whole-hour part of the local UTC offset at that instant
-                                ' is applied. Any minutes in the offset are dropped.
-                                xhrs = tz.GetUtcOffset(xfill.Timestamp).Hours
+                                ' The whole local UTC offset at that instant is applied, minutes
+                                ' included, as GFAPI does for intraday bars.
+                                xhrs = tz.GetUtcOffset(xfill.Timestamp)
 
-                                GFFills(count).FillTime = xfill.Timestamp.AddHours(xhrs)
+                                GFFills(count).FillTime = xfill.Timestamp.Add(xhrs)
 
                                 GFFills(count).Price = xfill.Price
                                 GFFills(count).Qty = xfill.Quantity
@@ -825,9 +825,9 @@ Public Class TradeSumm
                 If LogAnalysis Then
                     ' Runs only on the single pass after BtnSave sets LogAnalysis.
                     For Each xtrade In xdimtrades.TradeList
-                        MN.Logger.logger("Trade: " + tnewpos.ToString + ", Symbol: " + xtrade.Symbol + ", Start Time: " + xtrade.StartTime.ToString + ", End Time: " + CStr(xtrade.EndTime) + ", Side: " + xtrade.Side.ToString)
-                        MN.Logger.logger("Trade: " + tnewpos.ToString + ", Prev Pos: " + xtrade.PrevPosTrade.ToString + ", Entry price: " + xtrade.EntryPrice.ToString + ", MFE: " + xtrade.MFE.ToString + ", MAE: " + xtrade.MAE.ToString + ", Max Pos: " + xtrade.MaxPos.ToString + ", P/L: " + xtrade.PL.ToString)
-                        MN.Logger.logger("Trade: " + tnewpos.ToString + ", TIT: " + xtrade.TIT.Hours.ToString("D2") + ":" + xtrade.TIT.Minutes.ToString("D2") + ":" + xtrade.TIT.Seconds.ToString("D2") + ", TSB: " + xtrade.TSB.Hours.ToString("D2") + ":" + xtrade.TSB.Minutes.ToString("D2") + ":" + xtrade.TSB.Seconds.ToString("D2"))
+                        MN.Logger.logger("Trade: " + xtrade.TradeNum.ToString + ", Symbol: " + xtrade.Symbol + ", Start Time: " + xtrade.StartTime.ToString + ", End Time: " + CStr(xtrade.EndTime) + ", Side: " + xtrade.Side.ToString)
+                        MN.Logger.logger("Trade: " + xtrade.TradeNum.ToString + ", Prev Pos: " + xtrade.PrevPosTrade.ToString + ", Entry price: " + xtrade.EntryPrice.ToString + ", MFE: " + xtrade.MFE.ToString + ", MAE: " + xtrade.MAE.ToString + ", Max Pos: " + xtrade.MaxPos.ToString + ", P/L: " + xtrade.PL.ToString)
+                        MN.Logger.logger("Trade: " + xtrade.TradeNum.ToString + ", TIT: " + xtrade.TIT.Hours.ToString("D2") + ":" + xtrade.TIT.Minutes.ToString("D2") + ":" + xtrade.TIT.Seconds.ToString("D2") + ", TSB: " + xtrade.TSB.Hours.ToString("D2") + ":" + xtrade.TSB.Minutes.ToString("D2") + ":" + xtrade.TSB.Seconds.ToString("D2"))
                     Next
 
                     If Not OpenTrade Is Nothing Then
@@ -1573,6 +1573,8 @@ Public Class TradeSumm
                     LogAnalysis = True
 
                 Catch ex As Exception
+                    If xsw IsNot Nothing Then xsw.Close()
+                    MsgBox("Trades not written to " + SFD1.FileName + ": " + ex.Message, MsgBoxStyle.OkOnly, "CALBELIX Trade Analyzer")
                 End Try
             End If
         End If
@@ -1598,7 +1600,7 @@ Public Class TradeSumm
         Dim fillpx As Double
         Dim ordsidemult As Integer
         Dim xdate As DateTime
-        Dim xhrs As Integer
+        Dim xhrs As TimeSpan
         Dim tz As TimeZone = TimeZone.CurrentTimeZone
 
         If MN.Comms.CommodityList.Contains(Sym) Then
@@ -1622,11 +1624,11 @@ Public Class TradeSumm
                         If this_order.Contract.Symbol = xcomm.Symbol Then
                             If this_order.SubOrders.Count = 0 Then
 
-                                ' Order times get the same whole-hour local offset shift as the
-                                ' fills in NewAnalyzeTrades.
-                                xhrs = tz.GetUtcOffset(this_order.Timestamp).Hours
+                                ' Order times get the same local offset shift as the fills in
+                                ' NewAnalyzeTrades.
+                                xhrs = tz.GetUtcOffset(this_order.Timestamp)
 
-                                xdate = this_order.Timestamp.AddHours(xhrs)
+                                xdate = this_order.Timestamp.Add(xhrs)
 
                                 If this_order.Side = Values.Orders.OrderSide.Buy Or this_order.Side = Values.Orders.OrderSide.CoverShort Then ordsidemult = 1
                                 If this_order.Side = Values.Orders.OrderSide.Sell Or this_order.Side = Values.Orders.OrderSide.SellShort Then ordsidemult = -1
@@ -1646,6 +1648,8 @@ Public Class TradeSumm
                 xsw.Close()
                 MsgBox("Trades written to " + tstr, MsgBoxStyle.OkOnly, "Log Trades")
             Catch ex As Exception
+                If xsw IsNot Nothing Then xsw.Close()
+                MsgBox("Trades not written to " + tstr + ": " + ex.Message, MsgBoxStyle.OkOnly, "Log Trades")
             End Try
         End If
     End Sub
