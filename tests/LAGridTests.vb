@@ -93,4 +93,47 @@ Public Class LAGridTests
         OnClick.Invoke(Lbl(0, 0), {New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0)})
         Assert.Equal("0,2,0,0,False", Got)
     End Sub
+
+    <Fact>
+    Public Sub TextColumnsBeyondTheGridSurviveMoreRows()
+        Dim Grid = NewGrid(LAGrid.LAGrid.GridType.Label, 3, 2)
+        Grid.ColsofText = 4
+        Grid.Texts(0, 3) = "X"
+        Grid.RowsofText = 10
+        Grid.ScrollRight(2)
+        Assert.Equal("X", Lbl(0, 1).Text)
+        ' More grid rows than text rows regrow the texts the same way.
+        Grid.GridRows = 12
+        Assert.Equal("X", Grid.Texts(0, 3))
+    End Sub
+
+    <Fact>
+    Public Sub GridRowsCanBeSetBeforeCreateAndAfterDispose()
+        Dim Grid As New LAGrid.LAGrid(GB, LAGrid.LAGrid.GridType.Label, 3, 2)
+        Grid.GridRows = 4
+        Grid.Create(New Point(0, 0))
+        Assert.NotNull(Lbl(3, 1))
+        Grid.Dispose()
+        Grid.GridRows = 2
+        Grid.Create(New Point(0, 0))
+        Assert.NotNull(Lbl(1, 1))
+        Assert.Null(Lbl(2, 1))
+    End Sub
+
+    <Fact>
+    Public Sub UpDownBoxesSitInTheirCells()
+        Dim Grid = NewGrid(LAGrid.LAGrid.GridType.UpDown, 2, 2)
+        ' Columns of 70 start at 0 and 69, as in GridLocation.
+        Assert.Equal(New Point(69, 23), GB.Controls("UD-001-001").Location)
+    End Sub
+
+    <Fact>
+    Public Sub ClearRemovesImages()
+        Dim Grid = NewGrid(LAGrid.LAGrid.GridType.Label, 2, 2)
+        Grid.TurnOnImgs = True
+        Grid.Imgs(0, 0) = New Bitmap(4, 4)
+        Grid.Clear()
+        Grid.Display()
+        Assert.Null(Lbl(0, 0).Image)
+    End Sub
 End Class

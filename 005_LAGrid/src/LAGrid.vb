@@ -599,7 +599,7 @@ Partial Public Class LAGrid
             If GrdTyp = GridType.Label Then
                 For r = 0 To OldHigh - 1
                     For c = 0 To HighCol - 1
-                        Lbls(r, c).Dispose()
+                        If Lbls IsNot Nothing AndAlso Lbls(r, c) IsNot Nothing Then Lbls(r, c).Dispose()
                     Next
                 Next
                 Lbls = Nothing
@@ -612,7 +612,7 @@ Partial Public Class LAGrid
             ElseIf GrdTyp = GridType.TextBox Then
                 For r = 0 To OldHigh - 1
                     For c = 0 To HighCol - 1
-                        TBs(r, c).Dispose()
+                        If TBs IsNot Nothing AndAlso TBs(r, c) IsNot Nothing Then TBs(r, c).Dispose()
                     Next
                 Next
                 TBs = Nothing
@@ -625,7 +625,7 @@ Partial Public Class LAGrid
             ElseIf GrdTyp = GridType.CheckBox Then
                 For r = 0 To OldHigh - 1
                     For c = 0 To HighCol - 1
-                        CBs(r, c).Dispose()
+                        If CBs IsNot Nothing AndAlso CBs(r, c) IsNot Nothing Then CBs(r, c).Dispose()
                     Next
                 Next
                 CBs = Nothing
@@ -638,7 +638,7 @@ Partial Public Class LAGrid
             ElseIf GrdTyp = GridType.UpDown Then
                 For r = 0 To OldHigh - 1
                     For c = 0 To HighCol - 1
-                        UDs(r, c).Dispose()
+                        If UDs IsNot Nothing AndAlso UDs(r, c) IsNot Nothing Then UDs(r, c).Dispose()
                     Next
                 Next
                 UDs = Nothing
@@ -651,7 +651,7 @@ Partial Public Class LAGrid
             ElseIf GrdTyp = GridType.Button Then
                 For r = 0 To OldHigh - 1
                     For c = 0 To HighCol - 1
-                        Btns(r, c).Dispose()
+                        If Btns IsNot Nothing AndAlso Btns(r, c) IsNot Nothing Then Btns(r, c).Dispose()
                     Next
                 Next
                 Btns = Nothing
@@ -823,7 +823,8 @@ Partial Public Class LAGrid
                     UDs(r, c).Text = "0"
                     UDs(r, c).BackColor = BackColr
                     UDs(r, c).ForeColor = Color.Black
-                    UDs(r, c).Location = New Point((x + (Widths(c) / 2) - 7), y + (Height / 2) - 7)
+                    ' Up-down boxes fill their cell, so they sit at the cell's corner as in GridLocation.
+                    UDs(r, c).Location = New Point(x, y)
                     UDs(r, c).Size = New Size(Widths(c), Height + 2)
                     UDs(r, c).Name = "UD-" & r.ToString("D3") & "-" & c.ToString("D3")
                     Vals(r, c) = 0
@@ -877,6 +878,9 @@ Partial Public Class LAGrid
             Next c
             y = y + Height - 1
         Next r
+        ' A font whose flag is off went to no cell (Wingdings wins over bold), so it is released.
+        If Not Bold Or WngDng3 Then F.Dispose()
+        If Not WngDng3 Then WingDings.Dispose()
 
     End Sub
 #End Region
@@ -1020,7 +1024,7 @@ Partial Public Class LAGrid
                         ' An ARGB value of 0 marks a cell with no colour of its own, and the cell
                         ' then takes the plain or alternating background. Transparent black
                         ' therefore cannot serve as a real cell colour.
-                        If Colrs(r + VertOff, c).ToArgb = 0 Then
+                        If Colrs(r + VertOff, c + HorOff).ToArgb = 0 Then
                             If AltCols Then
                                 If r Mod 2 = 0 Then
                                     Lbls(r, c).BackColor = BackColr
@@ -1031,7 +1035,7 @@ Partial Public Class LAGrid
                                 Lbls(r, c).BackColor = BackColr
                             End If
                         Else
-                            Lbls(r, c).BackColor = Colrs(r + VertOff, c)
+                            Lbls(r, c).BackColor = Colrs(r + VertOff, c + HorOff)
                         End If
                     Next
                 End If
@@ -1040,7 +1044,7 @@ Partial Public Class LAGrid
             For r = 0 To HighRow - 1
                 If r = Row - VertOff Then
                     For c = 0 To HighCol - 1
-                        If Colrs(r + VertOff, c).ToArgb = 0 Then
+                        If Colrs(r + VertOff, c + HorOff).ToArgb = 0 Then
                             If AltCols Then
                                 If r Mod 2 = 0 Then
                                     TBs(r, c).BackColor = BackColr
@@ -1051,7 +1055,7 @@ Partial Public Class LAGrid
                                 TBs(r, c).BackColor = BackColr
                             End If
                         Else
-                            TBs(r, c).BackColor = Colrs(r + VertOff, c)
+                            TBs(r, c).BackColor = Colrs(r + VertOff, c + HorOff)
                         End If
                     Next
                 End If
@@ -1071,9 +1075,9 @@ Partial Public Class LAGrid
         Dim CurHighMax As Integer
         'Hold old data
         CurHigh = UBound(Txts, 1)
-        ReDim HoldTxts(CurHigh, HighCol), HoldColrs(CurHigh, HighCol), HoldTxtColrs(CurHigh, HighCol), HoldImg(CurHigh, HighCol)
+        ReDim HoldTxts(CurHigh, HighTxtCols), HoldColrs(CurHigh, HighTxtCols), HoldTxtColrs(CurHigh, HighTxtCols), HoldImg(CurHigh, HighTxtCols)
         For r = 0 To CurHigh - 1
-            For c = 0 To HighCol - 1
+            For c = 0 To HighTxtCols - 1
                 HoldTxts(r, c) = Txts(r, c)
                 HoldColrs(r, c) = Colrs(r, c)
                 HoldTxtColrs(r, c) = TxtColrs(r, c)
@@ -1082,13 +1086,13 @@ Partial Public Class LAGrid
         Next
 
         'diminsion new arrays
-        ReDim Txts(HighTxt, HighCol), Colrs(HighTxt, HighCol), TxtColrs(HighTxt, HighCol)
+        ReDim Txts(HighTxt, HighTxtCols), Colrs(HighTxt, HighTxtCols), TxtColrs(HighTxt, HighTxtCols)
         CurHighMax = System.Math.Min(CurHigh, HighTxt)
-        ReDim Img(HighTxt, HighCol)
+        ReDim Img(HighTxt, HighTxtCols)
 
         'repload bigger array with old data
         For r = 0 To CurHighMax - 1
-            For c = 0 To HighCol - 1
+            For c = 0 To HighTxtCols - 1
                 Txts(r, c) = HoldTxts(r, c)
                 Colrs(r, c) = HoldColrs(r, c)
                 TxtColrs(r, c) = HoldTxtColrs(r, c)
@@ -1098,7 +1102,7 @@ Partial Public Class LAGrid
         ' Blank out new list elements
         If HighTxt > CurHigh Then
             For r = CurHigh To HighTxt - 1
-                For c = 0 To HighCol - 1
+                For c = 0 To HighTxtCols - 1
                     Txts(r, c) = ""
                     Colrs(r, c) = Color.FromArgb(0)
                     TxtColrs(r, c) = Color.Black
@@ -1345,7 +1349,7 @@ Partial Public Class LAGrid
         If GrdTyp = GridType.Label Or GrdTyp = GridType.TextBox Then
             ' The arrays go back to the visible grid size, so rows and text columns added beyond
             ' it are dropped. The scroll offsets also return to zero.
-            ReDim Txts(HighRow, HighCol), Colrs(HighRow, HighCol), TxtColrs(HighRow, HighCol)
+            ReDim Txts(HighRow, HighCol), Colrs(HighRow, HighCol), TxtColrs(HighRow, HighCol), Img(HighRow, HighCol)
             HighTxt = HighRow
             HighTxtCols = HighCol
         ElseIf GrdTyp = GridType.CheckBox Then
