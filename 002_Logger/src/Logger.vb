@@ -60,7 +60,6 @@ Public Class Logger
         InitMutex()
     End Sub
     Private Sub InitMutex()
-        Dim CurrentUser As String = System.Environment.UserDomainName + "\" + System.Environment.UserName
         ' Grants access to Everyone so that processes running under other accounts can open and
         ' wait on the same mutex, but denies them rewriting its access rules.
         Dim LogMutexSecurity As New System.Security.AccessControl.MutexSecurity
@@ -129,7 +128,7 @@ Public Class Logger
         Dim logreader As StreamReader
         Dim logwrite As StreamWriter
         ' DayOfWeek numbers Sunday as 0 through Saturday as 6.
-        Dow = CStr((DateTime.Now.DayOfWeek))
+        Dow = CStr(DateTime.Now.DayOfWeek)
         logfile = Path & "\"
         If _logPeriod = LogPeriod.Week Then
             Select Case Dow
