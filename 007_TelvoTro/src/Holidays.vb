@@ -82,7 +82,7 @@ Public Class Holidays
     ' Return a struct array of the trading holidays on or before the given date.
     Public Function CalcHolidays(ByVal InDate As Date) As HolidayStruct()
 
-        Dim PrevYrDate, NextYrDate, CalcDate As Date
+        Dim NextYrDate, CalcDate As Date
         Dim InYr, PrevYr, NextYr As Integer
         Dim HolArr(NUMFEDHOLS - 1) As HolidayStruct
 
@@ -650,7 +650,7 @@ Public Class Holidays
     ''' CalcHolidays. HolArr(10) has 11 slots, and slot 10 keeps the default.
     ''' </summary>
     Public Function CalcFedHolidays(ByVal InDate As Date) As HolidayStruct()
-        Dim PrevYrDate, NextYrDate, CalcDate As Date
+        Dim NextYrDate, CalcDate As Date
         Dim InYr, PrevYr, NextYr As Integer
         Dim HolArr(10) As HolidayStruct
 
