@@ -875,7 +875,7 @@ Public Class PassWd
 
         Select Case Int(InByte / 16)
             Case 0, 1, 2, 3, 4, 5, 6, 7, 8, 9
-                ChrStr = Int((InByte / 16)).ToString()
+                ChrStr = Int(InByte / 16).ToString()
             Case 10
                 ChrStr = "A"
             Case 11
