@@ -3035,7 +3035,7 @@ Public Class LAHist
         End If
 
         If InErr = False Then
-            SMA = (CalcSMA(4, UpThruBar, SMAPeriod).Value)
+            SMA = (CalcSMA(LA_CLOSE, UpThruBar, SMAPeriod).Value)
             ATR = (CalcATRSMA(UpThruBar, ATRPeriod).Value)
             KeltnerValue = SMA - (Multiplier * ATR)
             If KeltnerValue > -1 Then
@@ -3082,7 +3082,7 @@ Public Class LAHist
         End If
 
         If InErr = False Then
-            SMA = (CalcSMA(4, UpThruBar, SMAPeriod).Value)
+            SMA = (CalcSMA(LA_CLOSE, UpThruBar, SMAPeriod).Value)
             ATR = (CalcATRSMA(UpThruBar, ATRPeriod).Value)
             KeltnerValue = SMA + (Multiplier * ATR)
             If KeltnerValue > -1 Then
@@ -3869,10 +3869,10 @@ Public Class LAHist
                 MACDValueBar = Me.GetBar(intCalcBar).Bar
                 ' We will always keep our minimum bar count available high enough so as not to worry about
                 ' insufficient calculated bars
-                EMA = Me.CalcEMA(4, intCalcBar, FastPeriods)
+                EMA = Me.CalcEMA(LA_CLOSE, intCalcBar, FastPeriods)
                 ' An RC of 0 or more accepts SMA_RC_INCOMPLT as well as SMA_RC_GOOD.
                 If EMA.RC >= 0 Then fast = EMA.Value
-                EMA = Me.CalcEMA(4, intCalcBar, SlowPeriods)
+                EMA = Me.CalcEMA(LA_CLOSE, intCalcBar, SlowPeriods)
                 If EMA.RC >= 0 Then slow = EMA.Value
 
                 If fast.HasValue And slow.HasValue Then
@@ -3895,9 +3895,9 @@ Public Class LAHist
             MACDValueBar = Me.GetBar(intCalcBar).Bar
             ' We will always keep our minimum bar count available high enough so as not to worry about
             ' insufficient calculated bars
-            EMA = Me.CalcEMA(4, intCalcBar, FastPeriods)
+            EMA = Me.CalcEMA(LA_CLOSE, intCalcBar, FastPeriods)
             If EMA.RC >= 0 Then fast1 = EMA.Value
-            EMA = Me.CalcEMA(4, intCalcBar, SlowPeriods)
+            EMA = Me.CalcEMA(LA_CLOSE, intCalcBar, SlowPeriods)
             If EMA.RC >= 0 Then slow1 = EMA.Value
 
             If fast1.HasValue And slow1.HasValue Then
@@ -3907,7 +3907,7 @@ Public Class LAHist
                 '
                 ' Signal
                 '
-                EMA = temp.CalcEMA(4, 0, SignalPeriods)
+                EMA = temp.CalcEMA(LA_CLOSE, 0, SignalPeriods)
                 ' The signal EMA runs on the scratch series and needs at least SignalPeriods MACD
                 ' values there.
                 If EMA.RC >= 0 Then
