@@ -3547,7 +3547,7 @@ Public Class LAHist
         If UpThruBar > 0 Then
             IsError = True
         End If
-        If CInt(0 - UpThruBar + Periods) >= BarCount - 1 Then
+        If 0 - UpThruBar + Periods >= BarCount - 1 Then
             IsError = True
         End If
 
@@ -3597,7 +3597,7 @@ Public Class LAHist
         If UpThruBar > 0 Then
             IsError = True
         End If
-        If CInt(0 - UpThruBar + Periods) >= BarCount - 1 Then
+        If 0 - UpThruBar + Periods >= BarCount - 1 Then
             IsError = True
         End If
 
@@ -3644,7 +3644,7 @@ Public Class LAHist
         If UpThruBar > 0 Then
             IsError = True
         End If
-        If CInt(0 - UpThruBar + Periods) >= BarCount - 1 Then
+        If 0 - UpThruBar + Periods >= BarCount - 1 Then
             IsError = True
         End If
 
@@ -3698,7 +3698,7 @@ Public Class LAHist
         If UpThruBar > 0 Then
             IsError = True
         End If
-        If CInt(0 - UpThruBar + Periods) >= BarCount - 1 Then
+        If 0 - UpThruBar + Periods >= BarCount - 1 Then
             IsError = True
         End If
         If IsError = False Then
