@@ -2409,7 +2409,7 @@ Public Class LAHist
     ''' a deviation of 1.581. Period must be at least 2.
     ''' </summary>
     Private Function StdClose(ByVal UpThruBar As Integer, ByVal Period As Integer) As Double
-        Dim StandDevViation As Double
+        Dim CurrClose As Double
         Dim Average As Double = 0
         Dim Std As Double = 0
         Dim PrevPeriod As Integer
@@ -2423,8 +2423,8 @@ Public Class LAHist
 
         Std = 0
         For i = 0 To Period - 1
-            StandDevViation = History(PrevPeriod + i).Close
-            Std = Std + (StandDevViation - Average) * (StandDevViation - Average)
+            CurrClose = History(PrevPeriod + i).Close
+            Std = Std + (CurrClose - Average) * (CurrClose - Average)
         Next i
         Std = Std / (Period - 1)
         StdClose = Math.Sqrt(Std)
@@ -2758,12 +2758,12 @@ Public Class LAHist
     ''' </summary>
     Public Function CalcADX(ByVal UpThruBar As Integer, ByVal Period As Integer) As CalcResult
         Dim Result As CalcADXResult
-        Dim CalcADXResult As CalcResult
+        Dim ADX As CalcResult
 
         Result = InnerADX(UpThruBar, Period)
-        CalcADXResult.RC = Result.RC
-        CalcADXResult.Value = Result.ADXValue
-        Return CalcADXResult
+        ADX.RC = Result.RC
+        ADX.Value = Result.ADXValue
+        Return ADX
     End Function
 
     ''' <summary>
