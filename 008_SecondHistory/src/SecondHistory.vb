@@ -1182,7 +1182,7 @@ Public Class SecondHistory
             BadParm = True
         End If
 
-        If OHLCV < 1 Or OHLCV > 6 Then 'Price indicator is invalid
+        If OHLCV < LA_OPEN Or OHLCV > LA_PIVOT Then 'Price indicator is invalid
             TickPriceBD = True
         End If
 
@@ -2157,7 +2157,7 @@ Public Class SecondHistory
             BadParm = True
         End If
 
-        If OHLCV < 1 Or OHLCV > 6 Then 'Price indicator is invalid
+        If OHLCV < LA_OPEN Or OHLCV > LA_PIVOT Then 'Price indicator is invalid
             TickPriceBD = True
         End If
 
