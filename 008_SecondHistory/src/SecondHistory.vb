@@ -1879,7 +1879,7 @@ Public Class SecondHistory
                     'For all BarNums up to the bar of interest, calculate wilders EMA value
                     ATRVal = (2 / (1 + Period)) * (ImmedTR - ATRVal) + ATRVal
                 End If
-                IdxTR = (IdxTR - (-1))
+                IdxTR += 1
             Next
             If ATRVal > -1.0 Then
                 TR.RC = SMA_RC_GOOD
@@ -1945,7 +1945,7 @@ Public Class SecondHistory
                     CPrice += ImmedTR
                     ATRVal = CPrice / Period
                 End If
-                IdxTR = (IdxTR - (-1))
+                IdxTR += 1
             Next
             If ATRVal > -1.0 Then
                 ATR.RC = SMA_RC_GOOD
@@ -2105,7 +2105,7 @@ Public Class SecondHistory
                                ((100 * (Math.Abs(CalcDI1 - CalcDI2) / (CalcDI1 + CalcDI2))) -
                                 ADXVal) + ADXVal
                 End If
-                TRIdx = (TRIdx - (-1))
+                TRIdx += 1
             Next i
             If ADXVal > -1.0# Then
                 ADX.RC = SMA_RC_GOOD
@@ -2199,7 +2199,7 @@ Public Class SecondHistory
                     'For all BarNums up to the bar of interest, calculate wilders EMA value
                     EMAV.Value = (2 / (1 + Period)) * (TickPrice - EMAV.Value) + EMAV.Value
                 End If
-                IdxTR = (IdxTR - (-1))
+                IdxTR += 1
             Next
             If EMAV.Value > -1.0 Then
                 EMAV.RC = SMA_RC_GOOD
