@@ -613,36 +613,36 @@ Public Class SecondHistory
                     Exit Do
                 ElseIf InBar.BarDtTm > History(i1).BarDtTm Then
                     'History exists, but the current bar is older, so add the current bar before the history bar
-                    Dim Oi1 As Integer = UBound(History)
+                    Dim LastBar As Integer = UBound(History)
                     ' At capacity the array is not grown. The shift then overwrites the last
                     ' slot, dropping the oldest bar. For example, with ArraySize 3 holding
                     ' times t5, t4, t3, inserting t6 leaves t6, t5, t4.
                     If ArraySize = -1 Or NumBars < ArraySize Then
-                        Oi1 += 1
-                        ReDim Preserve History(Oi1)
+                        LastBar += 1
+                        ReDim Preserve History(LastBar)
                     End If
                     'Move history forward 1
-                    For i2 = Oi1 - 1 To i1 Step -1
+                    For i2 = LastBar - 1 To i1 Step -1
                         History(i2 + 1) = History(i2)
                     Next
                     History(i1) = InBar
                     NewBarIdx = i1
                     NewBar = True
                     FBarFound = True
-                    NumBars = Oi1 + 1
+                    NumBars = LastBar + 1
                     Exit Do
                 ElseIf ArraySize = -1 Or NumBars < ArraySize Then
                     If i1 = UBound(History) Then
                         'History collection exists, and the current bar is younger than any history bars, so we need to add the bar to the end
-                        Dim Oi1 As Integer = UBound(History)
-                        Oi1 += 1
-                        ReDim Preserve History(Oi1)
+                        Dim LastBar As Integer = UBound(History)
+                        LastBar += 1
+                        ReDim Preserve History(LastBar)
                         i1 += 1
                         History(i1) = InBar
                         NewBarIdx = i1
                         NewBar = True
                         FBarFound = True
-                        NumBars = Oi1 + 1
+                        NumBars = LastBar + 1
                         Exit Do
                     End If
                 End If
