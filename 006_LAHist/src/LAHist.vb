@@ -2409,7 +2409,7 @@ Public Class LAHist
     ''' a deviation of 1.581. Period must be at least 2.
     ''' </summary>
     Private Function StdClose(ByVal UpThruBar As Integer, ByVal Period As Integer) As Double
-        Dim StandDevViation As Double
+        Dim CurrClose As Double
         Dim Average As Double = 0
         Dim Std As Double = 0
         Dim PrevPeriod As Integer
@@ -2423,8 +2423,8 @@ Public Class LAHist
 
         Std = 0
         For i = 0 To Period - 1
-            StandDevViation = History(PrevPeriod + i).Close
-            Std = Std + (StandDevViation - Average) * (StandDevViation - Average)
+            CurrClose = History(PrevPeriod + i).Close
+            Std = Std + (CurrClose - Average) * (CurrClose - Average)
         Next i
         Std = Std / (Period - 1)
         StdClose = Math.Sqrt(Std)
@@ -2758,12 +2758,12 @@ Public Class LAHist
     ''' </summary>
     Public Function CalcADX(ByVal UpThruBar As Integer, ByVal Period As Integer) As CalcResult
         Dim Result As CalcADXResult
-        Dim CalcADXResult As CalcResult
+        Dim ADX As CalcResult
 
         Result = InnerADX(UpThruBar, Period)
-        CalcADXResult.RC = Result.RC
-        CalcADXResult.Value = Result.ADXValue
-        Return CalcADXResult
+        ADX.RC = Result.RC
+        ADX.Value = Result.ADXValue
+        Return ADX
     End Function
 
     ''' <summary>
@@ -3035,7 +3035,7 @@ Public Class LAHist
         End If
 
         If InErr = False Then
-            SMA = (CalcSMA(4, UpThruBar, SMAPeriod).Value)
+            SMA = (CalcSMA(LA_CLOSE, UpThruBar, SMAPeriod).Value)
             ATR = (CalcATRSMA(UpThruBar, ATRPeriod).Value)
             KeltnerValue = SMA - (Multiplier * ATR)
             If KeltnerValue > -1 Then
@@ -3082,7 +3082,7 @@ Public Class LAHist
         End If
 
         If InErr = False Then
-            SMA = (CalcSMA(4, UpThruBar, SMAPeriod).Value)
+            SMA = (CalcSMA(LA_CLOSE, UpThruBar, SMAPeriod).Value)
             ATR = (CalcATRSMA(UpThruBar, ATRPeriod).Value)
             KeltnerValue = SMA + (Multiplier * ATR)
             If KeltnerValue > -1 Then
@@ -3547,7 +3547,7 @@ Public Class LAHist
         If UpThruBar > 0 Then
             IsError = True
         End If
-        If CInt(0 - UpThruBar + Periods) >= BarCount - 1 Then
+        If 0 - UpThruBar + Periods >= BarCount - 1 Then
             IsError = True
         End If
 
@@ -3597,7 +3597,7 @@ Public Class LAHist
         If UpThruBar > 0 Then
             IsError = True
         End If
-        If CInt(0 - UpThruBar + Periods) >= BarCount - 1 Then
+        If 0 - UpThruBar + Periods >= BarCount - 1 Then
             IsError = True
         End If
 
@@ -3644,7 +3644,7 @@ Public Class LAHist
         If UpThruBar > 0 Then
             IsError = True
         End If
-        If CInt(0 - UpThruBar + Periods) >= BarCount - 1 Then
+        If 0 - UpThruBar + Periods >= BarCount - 1 Then
             IsError = True
         End If
 
@@ -3698,7 +3698,7 @@ Public Class LAHist
         If UpThruBar > 0 Then
             IsError = True
         End If
-        If CInt(0 - UpThruBar + Periods) >= BarCount - 1 Then
+        If 0 - UpThruBar + Periods >= BarCount - 1 Then
             IsError = True
         End If
         If IsError = False Then
@@ -3869,10 +3869,10 @@ Public Class LAHist
                 MACDValueBar = Me.GetBar(intCalcBar).Bar
                 ' We will always keep our minimum bar count available high enough so as not to worry about
                 ' insufficient calculated bars
-                EMA = Me.CalcEMA(4, intCalcBar, FastPeriods)
+                EMA = Me.CalcEMA(LA_CLOSE, intCalcBar, FastPeriods)
                 ' An RC of 0 or more accepts SMA_RC_INCOMPLT as well as SMA_RC_GOOD.
                 If EMA.RC >= 0 Then fast = EMA.Value
-                EMA = Me.CalcEMA(4, intCalcBar, SlowPeriods)
+                EMA = Me.CalcEMA(LA_CLOSE, intCalcBar, SlowPeriods)
                 If EMA.RC >= 0 Then slow = EMA.Value
 
                 If fast.HasValue And slow.HasValue Then
@@ -3895,9 +3895,9 @@ Public Class LAHist
             MACDValueBar = Me.GetBar(intCalcBar).Bar
             ' We will always keep our minimum bar count available high enough so as not to worry about
             ' insufficient calculated bars
-            EMA = Me.CalcEMA(4, intCalcBar, FastPeriods)
+            EMA = Me.CalcEMA(LA_CLOSE, intCalcBar, FastPeriods)
             If EMA.RC >= 0 Then fast1 = EMA.Value
-            EMA = Me.CalcEMA(4, intCalcBar, SlowPeriods)
+            EMA = Me.CalcEMA(LA_CLOSE, intCalcBar, SlowPeriods)
             If EMA.RC >= 0 Then slow1 = EMA.Value
 
             If fast1.HasValue And slow1.HasValue Then
@@ -3907,7 +3907,7 @@ Public Class LAHist
                 '
                 ' Signal
                 '
-                EMA = temp.CalcEMA(4, 0, SignalPeriods)
+                EMA = temp.CalcEMA(LA_CLOSE, 0, SignalPeriods)
                 ' The signal EMA runs on the scratch series and needs at least SignalPeriods MACD
                 ' values there.
                 If EMA.RC >= 0 Then

@@ -613,36 +613,36 @@ Public Class SecondHistory
                     Exit Do
                 ElseIf InBar.BarDtTm > History(i1).BarDtTm Then
                     'History exists, but the current bar is older, so add the current bar before the history bar
-                    Dim Oi1 As Integer = UBound(History)
+                    Dim LastBar As Integer = UBound(History)
                     ' At capacity the array is not grown. The shift then overwrites the last
                     ' slot, dropping the oldest bar. For example, with ArraySize 3 holding
                     ' times t5, t4, t3, inserting t6 leaves t6, t5, t4.
                     If ArraySize = -1 Or NumBars < ArraySize Then
-                        Oi1 += 1
-                        ReDim Preserve History(Oi1)
+                        LastBar += 1
+                        ReDim Preserve History(LastBar)
                     End If
                     'Move history forward 1
-                    For i2 = Oi1 - 1 To i1 Step -1
+                    For i2 = LastBar - 1 To i1 Step -1
                         History(i2 + 1) = History(i2)
                     Next
                     History(i1) = InBar
                     NewBarIdx = i1
                     NewBar = True
                     FBarFound = True
-                    NumBars = Oi1 + 1
+                    NumBars = LastBar + 1
                     Exit Do
                 ElseIf ArraySize = -1 Or NumBars < ArraySize Then
                     If i1 = UBound(History) Then
                         'History collection exists, and the current bar is younger than any history bars, so we need to add the bar to the end
-                        Dim Oi1 As Integer = UBound(History)
-                        Oi1 += 1
-                        ReDim Preserve History(Oi1)
+                        Dim LastBar As Integer = UBound(History)
+                        LastBar += 1
+                        ReDim Preserve History(LastBar)
                         i1 += 1
                         History(i1) = InBar
                         NewBarIdx = i1
                         NewBar = True
                         FBarFound = True
-                        NumBars = Oi1 + 1
+                        NumBars = LastBar + 1
                         Exit Do
                     End If
                 End If
@@ -1182,7 +1182,7 @@ Public Class SecondHistory
             BadParm = True
         End If
 
-        If OHLCV < 1 Or OHLCV > 6 Then 'Price indicator is invalid
+        If OHLCV < LA_OPEN Or OHLCV > LA_PIVOT Then 'Price indicator is invalid
             TickPriceBD = True
         End If
 
@@ -1879,7 +1879,7 @@ Public Class SecondHistory
                     'For all BarNums up to the bar of interest, calculate wilders EMA value
                     ATRVal = (2 / (1 + Period)) * (ImmedTR - ATRVal) + ATRVal
                 End If
-                IdxTR = (IdxTR - (-1))
+                IdxTR += 1
             Next
             If ATRVal > -1.0 Then
                 TR.RC = SMA_RC_GOOD
@@ -1945,7 +1945,7 @@ Public Class SecondHistory
                     CPrice += ImmedTR
                     ATRVal = CPrice / Period
                 End If
-                IdxTR = (IdxTR - (-1))
+                IdxTR += 1
             Next
             If ATRVal > -1.0 Then
                 ATR.RC = SMA_RC_GOOD
@@ -2105,7 +2105,7 @@ Public Class SecondHistory
                                ((100 * (Math.Abs(CalcDI1 - CalcDI2) / (CalcDI1 + CalcDI2))) -
                                 ADXVal) + ADXVal
                 End If
-                TRIdx = (TRIdx - (-1))
+                TRIdx += 1
             Next i
             If ADXVal > -1.0# Then
                 ADX.RC = SMA_RC_GOOD
@@ -2157,7 +2157,7 @@ Public Class SecondHistory
             BadParm = True
         End If
 
-        If OHLCV < 1 Or OHLCV > 6 Then 'Price indicator is invalid
+        If OHLCV < LA_OPEN Or OHLCV > LA_PIVOT Then 'Price indicator is invalid
             TickPriceBD = True
         End If
 
@@ -2199,7 +2199,7 @@ Public Class SecondHistory
                     'For all BarNums up to the bar of interest, calculate wilders EMA value
                     EMAV.Value = (2 / (1 + Period)) * (TickPrice - EMAV.Value) + EMAV.Value
                 End If
-                IdxTR = (IdxTR - (-1))
+                IdxTR += 1
             Next
             If EMAV.Value > -1.0 Then
                 EMAV.RC = SMA_RC_GOOD
