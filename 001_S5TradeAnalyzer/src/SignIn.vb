@@ -1,4 +1,3 @@
-Imports GFAPI
 Public Class SignIn
 
     Public WithEvents Mn As MainForm = New MainForm
