@@ -251,7 +251,6 @@ Public Class SignIn
             Mn.GFXFace.Connect(Mn.GFUserID, TxtPass.Text, ConnType)
         Catch ex As Exception
             LblMisc1.Text = "Connect to GF API failed: " + ex.Message
-            LblMisc1.Text = "Connect to GF API failed: " + ex.Message
         End Try
 
     End Sub
