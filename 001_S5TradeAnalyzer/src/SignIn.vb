@@ -178,15 +178,13 @@ Public Class SignIn
         Dim UsrFolder As String = ""
         Dim Counter As Integer
         Dim SearchString As String()
-        Dim ParmStr As String
 
         TempInF = My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData _
             + "\" + InFile
         If System.IO.File.Exists(TempInF) Then
             ' note that the valdevel directory is the current version directory if
             ' file exists. ... Otherwise go to next lower directory back in the directory path
-            ParmStr = TempInF
-            Return ParmStr   ' user has directory and file already
+            Return TempInF   ' user has directory and file already
 
         End If
 
