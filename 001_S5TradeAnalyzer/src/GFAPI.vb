@@ -608,10 +608,10 @@ Public Class GFAPI
             NewBar = Nothing
 
             ' Daily bars are dated by their close date, with no time-zone shift.
-            If DirectCast(e.Subscription, IBarSubscription).Description.Type = SubscriptionType.DailyBars Then
+            If e.Subscription.Description.Type = SubscriptionType.DailyBars Then
                 NewBar.BarDtTm = e.Bars(i).CloseTimestamp.Date
             Else
-                If DirectCast(e.Subscription, IBarSubscription).Description.Type = SubscriptionType.WeeklyBars Or DirectCast(e.Subscription, IBarSubscription).Description.Type = SubscriptionType.MonthlyBars Then
+                If e.Subscription.Description.Type = SubscriptionType.WeeklyBars Or e.Subscription.Description.Type = SubscriptionType.MonthlyBars Then
                     ' OpenTimestamp works, but CloseTimestamp would be preferred - however CloseTimestamp
                     ' on the last bar is almost always backwards, so open will do for now
                     NewBar.BarDtTm = e.Bars(i).OpenTimestamp.Date
