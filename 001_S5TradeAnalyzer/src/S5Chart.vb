@@ -32,7 +32,7 @@ Namespace S5Chart
                 NumTrades = Trades.TradeList.Count
                 For Each xtrade In Trades.TradeList
                     RunPL = RunPL + xtrade.PL
-                    MaxVal = System.Math.Max(MaxVal, System.Math.Abs(CDbl(xtrade.PL)))
+                    MaxVal = System.Math.Max(MaxVal, System.Math.Abs(xtrade.PL))
                     MaxVal = System.Math.Max(MaxVal, System.Math.Abs(CDbl(xtrade.MFE)))
                     MaxVal = System.Math.Max(MaxVal, System.Math.Abs(CDbl(xtrade.MAE)))
                     MaxVal = System.Math.Max(MaxVal, System.Math.Abs(RunPL))
