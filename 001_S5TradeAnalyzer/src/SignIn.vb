@@ -1,4 +1,3 @@
-Imports GFAPI
 Public Class SignIn
 
     Public WithEvents Mn As MainForm = New MainForm
@@ -179,15 +178,13 @@ Public Class SignIn
         Dim UsrFolder As String = ""
         Dim Counter As Integer
         Dim SearchString As String()
-        Dim ParmStr As String
 
         TempInF = My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData _
             + "\" + InFile
         If System.IO.File.Exists(TempInF) Then
             ' note that the valdevel directory is the current version directory if
             ' file exists. ... Otherwise go to next lower directory back in the directory path
-            ParmStr = TempInF
-            Return ParmStr   ' user has directory and file already
+            Return TempInF   ' user has directory and file already
 
         End If
 
@@ -251,7 +248,6 @@ Public Class SignIn
             Mn.GFUserID = TxtUser.Text
             Mn.GFXFace.Connect(Mn.GFUserID, TxtPass.Text, ConnType)
         Catch ex As Exception
-            LblMisc1.Text = "Connect to GF API failed: " + ex.Message
             LblMisc1.Text = "Connect to GF API failed: " + ex.Message
         End Try
 
